@@ -78,7 +78,7 @@ Public Class ConstraintMaker
                 If typ = enumConstraintType.ctMaxNumPosPerSym Then
                     useMaxPosPerSym = True
                 End If
-                C = New MaximumPositionsConstraint(useMaxPosPerSym)
+                C = New MaximumPositionsConstraint(useMaxPosPerSym, Nothing)
                 C.SetType(typ)
                 C.InitParameters()
             Case Else

@@ -545,16 +545,16 @@ Namespace DataManagement
         End Function
 
         ''' <summary>
-        ''' Builds "&lt;results dir&gt;\pm-&lt;id&gt;-&lt;execution&gt;.pb" or
-        ''' "pm-LIB-&lt;id&gt;-&lt;execution&gt;.pb". It creates the directory as a side effect, so
+        ''' Builds "pm-&lt;id&gt;-&lt;execution&gt;.pb" or "pm-LIB-&lt;id&gt;-&lt;execution&gt;.pb" in
+        ''' the results directory. It creates the directory as a side effect, so
         ''' callers can open the file directly.
         ''' </summary>
         Public Function GetPriceFileName(LIBprices As Boolean) As String
             Dim result As String = String.Empty
             If LIBprices = False Then
-                result = $"{dspDirectoryMapper.Instance().DatabaseResultsPDataDir}\pm-{m_SecurityID.Value.ToString()}-{m_ExecutionID}.pb"
+                result = Path.Combine(dspDirectoryMapper.Instance().DatabaseResultsPDataDir, $"pm-{m_SecurityID.Value.ToString()}-{m_ExecutionID}.pb")
             Else
-                result = $"{dspDirectoryMapper.Instance().DatabaseResultsPDataDir}\pm-LIB-{m_SecurityID.Value.ToString()}-{m_ExecutionID}.pb"
+                result = Path.Combine(dspDirectoryMapper.Instance().DatabaseResultsPDataDir, $"pm-LIB-{m_SecurityID.Value.ToString()}-{m_ExecutionID}.pb")
             End If
 
             Dim fi As New FileInfo(result)

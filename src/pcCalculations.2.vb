@@ -393,7 +393,7 @@ Partial Public Class pcCalculations
 		End Get
 	End Property
 
-	Public Function CalculatePeriodData(ByVal eq As pcEquity, ByVal initCap As Double, ByVal annualRiskFreeRate As Double, ByVal sharpePeriod As pmStruct.Data.PeriodType, ByRef pcCustObj As pcCustomObjective) As pmStruct.pmData.PeriodResult
+	Public Function CalculatePeriodData(ByVal eq As pcEquity, ByVal initCap As Double, ByVal annualRiskFreeRate As Double, ByVal sharpePeriod As pmStruct.Data.PeriodType, Optional ByRef pcCustObj As pcCustomObjective = Nothing) As pmStruct.pmData.PeriodResult
 
 		Dim eqBarCount As Integer = eq.EquityBarCount
 

@@ -1,10 +1,10 @@
-Imports rentevik.pmStruct.pmData
-Imports rentevik.pmDataSetProviders
-Imports rentevik.pmReports
-Imports rentevik.pmInterface
-Imports rentevik.pmStruct
-Imports rentevik.pmImportExport.pmExportTypes
-Imports rentevik.pmResources
+Imports pmStruct.pmData
+Imports pmDataSetProviders
+Imports pmReports
+Imports pmInterface
+Imports pmStruct
+Imports pmImportExport.pmExportTypes
+Imports pmResources
 Partial Public Class pcCalculations
 
 #Region "Form Tables"

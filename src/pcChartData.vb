@@ -260,7 +260,7 @@ Public Class pcChartData
         getTradeFileName = Nothing
         ' Before the trim in flushTradingChartFilesXML the array has empty slots, hence the
         ' IsNothing check.
-        For Each instr In mInstruments
+        For Each instr As chartingInstrument In mInstruments
             If Not IsNothing(instr) Then
                 ' Matches only records of the portfolio's current analysis and execution.
                 ' Returns Nothing when no record matches.

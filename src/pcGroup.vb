@@ -2194,6 +2194,13 @@ Public Class pcGroup
         Return False
     End Function
 
+    ''' <summary>
+    ''' As ContainsInstrument, but False while no trading instruments are set.
+    ''' </summary>
+    Public Function IsTradingInstrument(ByVal instId As Integer) As Boolean
+        Return mTradeInstrumentIDs IsNot Nothing AndAlso ContainsInstrument(instId)
+    End Function
+
     Public Function Strategy(ByVal index As Integer) As pcStrategy
         ' Only indices at or beyond the count are rejected here.
         If mStrategies Is Nothing OrElse index >= mStrategies.Count Then

@@ -753,7 +753,7 @@ Partial Public Class pcPortfolio
     End Function
     Public Function GroupById(id As UInt32) As pcGroup
         ' Returns Nothing when no group has this ID.
-        Return mGroups.FirstOrDefault(Function(x) x.ID = id)
+        Return mGroups.FirstOrDefault(Function(x) x.GroupID = id)
     End Function
     Public Function GroupByIdx(idx As UInt32) As pcGroup
         ' Convert.ToInt32 throws OverflowException for values above Int32.MaxValue.

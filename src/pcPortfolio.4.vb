@@ -418,16 +418,16 @@ Partial Public Class pcPortfolio
         End If
     End Sub
 
-    Public Event BeginGeneticAlgorithm(ByVal offset As Int32, ByVal planned As Int32, ByVal actual As Int32, ByVal iterations As Int32)
-    Public Event BeginGARound(ByVal RoundNumber As Int32, ByVal population As Int32)
-    Public Event BeginGAIteration(ByVal roundNumber As Int32, ByVal iteration As Int32)
-    Public Event GABarComplete(ByVal index As Integer)
-    Public Event CompleteGAIteration(ByVal secID As Integer)
-    Public Event CompleteGARound(ByVal round As Integer)
-    Public Event CompleteGeneticAlgorithm()
+    Public Event BeginGeneticAlgorithm As BeginGeneticAlgorithmEventHandler
+    Public Event BeginGARound As BeginGARoundEventHandler
+    Public Event BeginGAIteration As BeginGAIterationEventHandler
+    Public Event GABarComplete As GABarCompleteEventHandler
+    Public Event CompleteGAIteration As CompleteGAIterationEventHandler
+    Public Event CompleteGARound As CompleteGARoundEventHandler
+    Public Event CompleteGeneticAlgorithm As CompleteGeneticAlgorithmEventHandler
 
 
-    Public Event DataLoadProgressEvent(ByVal Operation As String, ByVal status As String, ByVal Task As rentevik.DataStructures.TaskProgress, ByVal ParamArray args() As Object)
+    Public Event DataLoadProgressEvent As DataLoadProgressEventEventHandler
 
     Public Property GAObjective() As String
         Get

@@ -83,7 +83,7 @@ Partial Public Class pcPortfolio
     Public Function GetParameterFileName() As String
         Dim theFileName As String = ""
         theFileName = Path.Combine(dspDirectoryMapper.Instance.DatabaseResultsPDataDir, mExecutionID.ToString)
-        theFileName &= "\pm-parameters.prm"
+        theFileName = Path.Combine(theFileName, "pm-parameters.prm")
         Dim fi As FileInfo = New FileInfo(theFileName)
         If Not fi.Directory.Exists Then
             fi.Directory.Create()

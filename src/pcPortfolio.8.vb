@@ -35,17 +35,16 @@ Partial Public Class pcPortfolio
     Public Delegate Sub SaveIterationResultsEventHandler(ByVal iteration As Integer, ByVal currentStep As Integer, ByVal totalSteps As Integer, ByVal stepname As String)
 
     'callback frm engine wrapper
-    Private ReadOnly Property PortfolioID As Integer Implements IDataProviderPortfolio.PortfolioID
+    Private ReadOnly Property IDataProviderPortfolio_PortfolioID As Integer Implements IDataProviderPortfolio.PortfolioID
         Get
             Return mPortfolioId
         End Get
     End Property
 
     ''' <summary>
-    ''' Private, so InitialCapital, Name and PortfolioID are reachable only through
-    ''' IDataProviderPortfolio.
+    ''' The engine's view of the public InitialCapital, Name and PortfolioID (pcPortfolio.vb).
     ''' </summary>
-    Private ReadOnly Property InitialCapital As Double Implements IDataProviderPortfolio.InitialCapital
+    Private ReadOnly Property IDataProviderPortfolio_InitialCapital As Double Implements IDataProviderPortfolio.InitialCapital
         Get
             Return mInitialCapital
 
@@ -59,7 +58,7 @@ Partial Public Class pcPortfolio
     Public Function getStrategyGroup(ByVal theStrategyGroupID As UInt32) As IDataProviderStrategyGroup Implements IDataProviderPortfolio.getStrategyGroup
         Return GroupById(theStrategyGroupID)
     End Function
-    Private ReadOnly Property Name As String Implements IDataProviderPortfolio.Name
+    Private ReadOnly Property IDataProviderPortfolio_Name As String Implements IDataProviderPortfolio.Name
         Get
             Return mName
         End Get

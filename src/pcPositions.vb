@@ -1417,7 +1417,7 @@ Public Class pcPositions
             mGroup = grp
             mPrc = prc
 
-            mSecurityID = CType(grp.SetSymbolID(prc.PriceID), UInteger)
+            mSecurityID = CType(grp.SetSymbolID(prc.PriceID, 1), UInteger)
             mPositionID = positionId
             mEntrySignalID = entrysignalId
             mType = typ

@@ -669,7 +669,7 @@ Public Class pcPrice
     ''' whose low-high range holds dTradePrice. If no finer bar does, the date is left unchanged.
     ''' Reads m_LIBPriceData, so SetLookInsideBarFS must have run.
     ''' </summary>
-    Public Sub GetLIBTradePriceDate(ByRef dCurrentTradeDate As Date, ByRef dTradePrice As Double, ByRef dPreviousTradePrice As Double, ByRef bExitOnEntryBar As Boolean)
+    Public Sub GetLIBTradePriceDate(ByRef dCurrentTradeDate As Date, ByRef dTradePrice As Double, Optional ByRef dPreviousTradePrice As Double = 0, Optional ByRef bExitOnEntryBar As Boolean = False)
         'this method is called from ChannelBreakOutStep to set the actual trade date based on the look-inside bar information
         Dim iStart As Integer = 0   'start of current period
         Dim iEnd As Integer = -1  'end of current period
@@ -1156,7 +1156,7 @@ Public Class pcPrice
             mCurrentBarIDX = value
         End Set
     End Property
-    Public Function BarDate(ByVal offset As Integer) As Date
+    Public Function BarDate(Optional ByVal offset As Integer = 0) As Date
         Dim MapOffset As Integer = CheckHistory(offset)
 
         If USE_MMF = 1 Then
@@ -1165,7 +1165,7 @@ Public Class pcPrice
             Return GetPriceBarDate(MapOffset)
         End If
     End Function
-    Public Function Open(ByVal offset As Integer) As Double
+    Public Function Open(Optional ByVal offset As Integer = 0) As Double
         Dim MapOffset As Integer = CheckHistory(offset)
 
         If USE_MMF = 1 Then
@@ -1218,7 +1218,7 @@ Public Class pcPrice
             End If
         End Get
     End Property
-    Public Function High(ByVal offset As Integer) As Double
+    Public Function High(Optional ByVal offset As Integer = 0) As Double
         Dim MapOffset As Integer = CheckHistory(offset)
 
         If USE_MMF = 1 Then
@@ -1228,7 +1228,7 @@ Public Class pcPrice
         End If
 
     End Function
-    Public Function Low(ByVal offset As Integer) As Double
+    Public Function Low(Optional ByVal offset As Integer = 0) As Double
         Dim MapOffset As Integer = CheckHistory(offset)
 
         If USE_MMF = 1 Then
@@ -1239,7 +1239,7 @@ Public Class pcPrice
 
     End Function
     '::    this function is the "equivalent" of referring to an individual bar Object (as was done in old VB6 code base)
-    Public Function Close(ByVal offset As Integer) As Double
+    Public Function Close(Optional ByVal offset As Integer = 0) As Double
         Dim MapOffset As Integer = CheckHistory(offset)
 
         If USE_MMF = 1 Then

@@ -154,7 +154,7 @@ Public Class pcStrategy
                 For i As Integer = 0 To exParmList.Length - 1
                     ' DLL parameters are registered as not ranged, unlike ConvertParameters, which
                     ' copies Ranged from each record.
-                    mParameters.Add(New pcParameter(exParmList(i).Name, exParmList(i).Description, exParmList(i).PType, exParmList(i).Value, False, True))
+                    mParameters.Add(New pcParameter(exParmList(i).Name, exParmList(i).Description, CType(exParmList(i).PType, enumParamType), exParmList(i).Value, False, True))
                 Next
             End If
             mType = enumStrategyType.DLL_INTERFACE
