@@ -869,7 +869,7 @@ Public Class pcEquity
             Dim lastProfit As Double = thisPos.CurrentProfit(False)
 
             If thisPos.EntryGrpPriceBar <= theBarIndex Then   ' if we've entered
-                Dim closingprice As Double = thisPos.PriceObj.Open(Math.Round(thisPos.Contracts))
+                Dim closingprice As Double = thisPos.PriceObj.Open()
                 Dim commissionPaid As Double = thisPos.Group.CommissionOneSide(thisPos.Contracts, closingprice)
                 Dim slippagepaid As Double = thisPos.Group.SlippageAmount(thisPos.Contracts, thisPos.PriceObj.Instrument.MinMove)
                 Dim lastprofitadjusted As Double = lastProfit - commissionPaid - slippagepaid
