@@ -71,8 +71,7 @@ Public Class DummyUserFunctionLibrary
     End Function
 
     Public Function VerifyFunction(ByVal appPath As String, ByVal functionName As String, ByVal functionText As String) As Boolean Implements rentevik.IUserDefinedFunctionLibrary.VerifyFunction
-        If appPath.EndsWith("\") = False Then appPath &= "\"
-        appPath &= "pcEasyLanguageInterpreter.dll"
+        appPath = IO.Path.Combine(appPath, "pcEasyLanguageInterpreter.dll")
         Dim asm As Reflection.Assembly = Reflection.Assembly.LoadFrom(appPath)
         ' Unlike the batch check, this passes three arguments with no return type, so
         ' CreateInstance binds a different interpreter constructor.
@@ -100,11 +99,7 @@ Public Class DummyUserFunctionLibrary
         If mUFS Is Nothing Then Return True
 
         'Create Object to Activate Easy Language User Function
-        Dim appPath As String = Me.mAppPath
-        If appPath.EndsWith("\") = False Then
-            appPath &= "\"
-        End If
-        appPath &= "pcEasyLanguageInterpreter.dll"
+        Dim appPath As String = IO.Path.Combine(Me.mAppPath, "pcEasyLanguageInterpreter.dll")
         ' The interpreter is loaded by path from the application folder. A load failure throws
         ' here, outside the per-function Try.
         Dim asm As Reflection.Assembly = Reflection.Assembly.LoadFrom(appPath)

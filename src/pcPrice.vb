@@ -411,7 +411,8 @@ Public Class pcPrice
                 Return m_PriceBarIdx
             End If
         Else
-            iEstIdx = CInt((DateDiff(DateInterval.Minute, mFirstBarDate, inDate) / DateDiff(DateInterval.Minute, mFirstBarDate, m_PriceBar.PriceDate)) * m_PriceBarIdx)
+            iEstIdx = m_PriceBarIdx
+            If m_PriceBarIdx > 0 Then iEstIdx = CInt((DateDiff(DateInterval.Minute, mFirstBarDate, inDate) / DateDiff(DateInterval.Minute, mFirstBarDate, m_PriceBar.PriceDate)) * m_PriceBarIdx)
             ' For a later date, the estimate is kept between the cached bar and the last bar. The
             ' scans below correct any error.
             If iEstIdx < m_PriceBarIdx + EST_VARIANCE Then iEstIdx = m_PriceBarIdx

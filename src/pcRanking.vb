@@ -771,7 +771,7 @@ Public Class pcRanking
             Dim plist As New List(Of pcParameter)(parms.Length)
             For i As Integer = 0 To parms.Length - 1
                 With parms(i)
-                    plist.Add(New pcParameter(.Name, .Description, pcParameter.ConvertStringToParamType(.PType.ToString), .Value, False, False))
+                    plist.Add(New pcParameter(.Name, .Description, ConvertExParamTypeToParamType(.PType), .Value, False, False))
                 End With
             Next
             Return plist

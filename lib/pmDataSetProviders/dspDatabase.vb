@@ -106,7 +106,7 @@ Namespace pmDataSetProviders
    If args IsNot Nothing Then
     For i As Integer = 0 To args.Length - 1
      Dim loValue As Object = args(i)
-     If loValue Is Nothing Then
+     If loValue Is Nothing OrElse (TypeOf loValue Is Double AndAlso Double.IsNaN(CDbl(loValue))) Then
       loValue = DBNull.Value
      ElseIf TypeOf loValue Is Date Then
       loValue = CDate(loValue).ToString(DATE_FORMAT, CultureInfo.InvariantCulture)
