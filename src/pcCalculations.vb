@@ -76,7 +76,7 @@ Partial Public Class pcCalculations
             ' Records from DataRowToTradeRecord always have IsExit False. So every row with
             ' nonzero commissions is added to each position whose PositionID equals the row's
             ' TradeNumber.
-            If trtrade.IsExit = False AndAlso trtrade.Commissions <> 0 Then
+            If trposConv IsNot Nothing AndAlso trtrade.IsExit = False AndAlso trtrade.Commissions <> 0 Then
                 For i = 0 To trposConv.Length - 1
                     If trtrade.PositionID = trposConv(i).PositionID Then
                         trposConv(i).Commission += trtrade.Commissions

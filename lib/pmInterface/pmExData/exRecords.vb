@@ -2,13 +2,15 @@
 
 Namespace pmInterface.pmExData
 
+ ' Each type carries the number of its kind in pmStruct.pmData.enumParamType, which pcStrategy and
+ ' Moneymanager convert it to by number.
  Public Enum exParamType
-  EX_INT_PARAM
-  EX_REAL_PARAM
-  EX_STRING_PARAM
-  eptBooleanT
-  eptDouble
-  eptIntegerNonneg
+  EX_INT_PARAM = 1
+  EX_REAL_PARAM = 1
+  EX_STRING_PARAM = 2
+  eptBooleanT = 3
+  eptDouble = 1
+  eptIntegerNonneg = 1
  End Enum
 
  Public Enum enumTradeType
