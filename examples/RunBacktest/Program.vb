@@ -91,12 +91,22 @@ Module Program
     Dim loRow As System.Data.DataTable = dspDatabase.Query("SELECT net_profit, number_of_trades FROM analyses WHERE analysis_id = @p0", lnResultID)
     Console.WriteLine("Result {0}: net profit {1}, trades {2}", lnResultID,
                       Convert.ToDouble(loRow.Rows(0)(0)).ToString("F2", CultureInfo.InvariantCulture), loRow.Rows(0)(1))
+    ' A genetic run's saved solution: its parameters, and a custom objective's name and value.
+    If loEnv.AnalysisType = AnalysisType.Genetic Then
+     Dim lsObjective As String = Info(lnResultID, "CUSTOMRESULTNAME")
+     Console.WriteLine("  {0}{1}", Info(lnResultID, "Parameters"), If(lsObjective = "", "", ", " & lsObjective & " " & Info(lnResultID, "CUSTOMRESULT")))
+    End If
    Next
    Return 0
   Catch ex As Exception
    Console.Error.WriteLine(ex.Message)
    Return 1
   End Try
+ End Function
+
+ ''' <summary>A value of the analysis_info table.</summary>
+ Private Function Info(analysisID As Integer, name As String) As String
+  Return Convert.ToString(dspDatabase.Scalar("SELECT value FROM analysis_info WHERE analysis_id = @p0 AND name = @p1", analysisID, name))
  End Function
 
  ''' <summary>A file that does not exist is created from the schema and demo.sql.</summary>
