@@ -46,7 +46,8 @@ Partial Public Class pcPortfolio
             WriteArgs("Backtest Iterations Requested: ", maxIterations)
             mForcePriceLoad = False
 
-            If mMode = enumTradingMode.pmRealTime Then
+            ' A walk-forward run is one pass; its sub-portfolios run the parameter sets.
+            If mMode = enumTradingMode.pmRealTime OrElse mMode = enumTradingMode.WalkForward Then
                 mSaveOptimizationSummaryOnly = False
                 maxIterations = 1
             ElseIf maxIterations = 1 And mSaveOptimizationSummaryOnly Then

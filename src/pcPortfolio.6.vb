@@ -178,8 +178,7 @@ Partial Public Class pcPortfolio
 
     Public Function RunWFOptimizer(ByVal theProgressReporter As IProgressReporter) As List(Of PortfolioOptimizationParameter)
         Dim i As Integer
-        Dim maxVar As Double = 0
-        Dim minVar As Double = Double.MinValue
+        Dim maxVar As Double = Double.MinValue
         Dim bestResults As New List(Of PortfolioOptimizationParameter)
         Dim parameterFileName As String
         Dim parameterFileStream As FileStream = Nothing
@@ -292,7 +291,20 @@ Partial Public Class pcPortfolio
                 mCurrentTask.Current = mCurrentTask.MyMin
                 ReportProgress(String.Format(Resources.STR_BTSTATUS_EXECUTING_ITERATION, i))
 
-                Throw New NotImplementedException("This type of optimization requires advanced engine session management. Will be implemented later.")
+                ' Each portfolio has its own engine session, so the iteration runs on this one.
+                AnalysisEngineSession.RunAll(Me)
+                Equity.FinalizeEquity()
+                Trades.ClearTrades()
+
+                ' Scored by the walk-forward objective; the first best set is kept.
+                result = New pcResults(Me, CurrentValueSetString(""))
+                Dim objectiveValue As Double = getQuickResult(GAObjectiveType(mWFObjective))
+                WriteWFLog("Iteration " & i.ToString & " " & ParameterSetAsString(mOptimizationParameters) & "objective " & objectiveValue.ToString, dspLogCfg.IsEnabledWalkForwardQALogs)
+                If objectiveValue > maxVar Then
+                    maxVar = objectiveValue
+                    bestResults = New List(Of PortfolioOptimizationParameter)(mOptimizationParameters)
+                End If
+                DeleteCurrentAnalysis()
             Next i
 
             If Not IsNothing(mProgressReporter) Then
