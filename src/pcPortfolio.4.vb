@@ -135,7 +135,7 @@ Partial Public Class pcPortfolio
                     'Setting up the reporter to do a proper operation
                     mMainTask = mMainTask.GetSubTask(iterName)
                     mProgressReporter = mProgressReporterOperationDetail
-                    mProgressReporter.StartReporting()
+                    If mProgressReporter IsNot Nothing Then mProgressReporter.StartReporting()
 
                 End If
 

@@ -46,7 +46,7 @@ Namespace pmDataSetProviders
    DetailId = dspDatabase.Insert("INSERT INTO analyses (execution_id, name, description, parameters, initial_capital, intraday_trading, currency_name, currency_symbol, currency_format, saved) " &
                             "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, 0)",
                             executionId, name, description, parameters, initialCapital, intradayTrading, currencyName, currencySymbol, currencyFormat)
-   ExecutionId = executionId
+   Me.ExecutionId = executionId
    DetailName = name
   End Sub
 
