@@ -1008,3 +1008,14 @@ INSERT INTO price_bars (price_id, bar_date, open, high, low, close, volume) VALU
 (3,'2024-12-27 00:00:00',35.98,38.41,35.79,38.31,57011),
 (3,'2024-12-30 00:00:00',38.31,39.91,37.84,39.33,97200),
 (3,'2024-12-31 00:00:00',39.33,40.95,39.14,40.84,112224);
+-- Portfolio 10: portfolio 1's group on the three stocks with a constraint of at most 1 open position
+-- (entries past it are refused).
+INSERT INTO portfolios (portfolio_id, name, currency) VALUES (10, 'Demo max positions', 'USD');
+INSERT INTO strategy_groups (group_id, portfolio_id, name, compression, compression_id) VALUES (10, 10, 'Stocks', 'Daily', 4);
+INSERT INTO strategy_group_settings (group_id, name, value) VALUES (10, 'TradeSizeFixed', '1'), (10, 'TradeSizeQuantity', '100'), (10, 'MaxBars', '20');
+INSERT INTO group_instrument_lists (group_id, list_id) VALUES (10, 1);
+INSERT INTO strategies (strategy_id, group_id, name, strategy_type) VALUES (10, 10, 'MA crossover', 'EasyLanguage');
+INSERT INTO strategy_parameters (strategy_id, name, description, param_type, value, ranged, min_value, max_value, step) VALUES
+ (10, 'Length', 'Moving average length', 1, '10', 0, 0, 0, 0);
+INSERT INTO constraints (constraint_id, portfolio_id, constraint_type) VALUES (10, 10, 9);
+INSERT INTO constraint_parameters (constraint_id, name, param_type, value) VALUES (10, 'Limit', 1, '1');

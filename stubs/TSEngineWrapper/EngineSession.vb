@@ -313,6 +313,7 @@ Namespace TSEngineWrapper
   ''' <summary>Raises the new-order events; an order not cancelled waits for the next open.</summary>
   Private Sub Place(order As CTradeOrderEvent, qty As Double, d As Date)
    order.RequestedQty = qty
+   order.Quantity = qty
    order.BarStartTime = d
    RaiseEvent OnPreNewOrder(order)
    If order.Cancelled Then Return

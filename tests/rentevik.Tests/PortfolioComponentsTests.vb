@@ -1,0 +1,59 @@
+Imports pmDataSetProviders
+
+''' <summary>Issue 12: money management, ranking, portfolio stops, constraints and currencies reach a run's stored result.</summary>
+Public Class PortfolioComponentsTests
+
+ ' The bars of BacktestTests: with Length 3 a long trade +100 (100 shares) and one -150 on each stock.
+ Private ReadOnly mCloses As Double() = {10, 10, 10, 10, 12, 13, 14, 13, 11, 9, 9, 9, 12, 13, 10.5, 8}
+
+ Private Function Run(portfolioId As Integer) As Integer
+  Return Assert.Single(TestData.RunBacktest(portfolioId, #1/1/2024#, #1/22/2024#).ResultIDs)
+ End Function
+
+ Private Sub AddConstraint(portfolioId As Integer, type As pmStruct.pmData.enumConstraintType, limit As String)
+  Dim lnId As Integer = dspDatabase.Insert("INSERT INTO constraints (portfolio_id, constraint_type) VALUES (@p0, @p1)", portfolioId, CInt(type))
+  dspDatabase.Execute("INSERT INTO constraint_parameters (constraint_id, name, param_type, value) VALUES (@p0, 'Limit', @p1, @p2)",
+                      lnId, CInt(pmStruct.pmData.enumParamType.NUMERIC), limit)
+ End Sub
+
+ <Fact>
+ Public Sub MaximumPositionsRefusesTheSecondEntry()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "AAA", #1/1/2024#, mCloses)
+  TestData.AddStock(2, "BBB", #1/1/2024#, mCloses)
+  TestData.AddPortfolio(1, {1, 2}, 3)
+  TestData.AddPortfolio(2, {1, 2}, 3)
+  AddConstraint(2, pmStruct.pmData.enumConstraintType.MaxPositions, "1")
+  Dim lnFree As Integer = Run(1)
+  Dim lnLimited As Integer = Run(2)
+  Assert.Equal(4L, TestData.Stored(lnFree, "number_of_trades"))
+  Assert.Equal(-100.0, CDbl(TestData.Stored(lnFree, "net_profit")), 6)
+  Assert.Equal(2L, TestData.Stored(lnLimited, "number_of_trades"))
+  Assert.Equal(-50.0, CDbl(TestData.Stored(lnLimited, "net_profit")), 6)
+  ' The refusal and its reason are kept with the result (constraint trace log).
+  Dim lsLog As String = CStr(dspDatabase.Scalar("SELECT content FROM analysis_tables WHERE analysis_id = @p0 AND table_name = 'TraceLog_meLogPE'", lnLimited))
+  Assert.Contains("BBB = Order rejected: 0 open positions + 1 pending entries + this order = 2, above the portfolio maximum of 1", lsLog)
+ End Sub
+
+ ' BBB trails AAA by one bar, so its entries come while AAA's position is open: 1300 held + 1200 ordered
+ ' is 2.5% of the 100000 capital, past a 1.5% gross limit; AAA's own entries (1.2%) pass.
+ <Fact>
+ Public Sub GrossPositionRatioRefusesTheEntryPastTheLimit()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "AAA", #1/1/2024#, mCloses)
+  TestData.AddStock(2, "BBB", #1/1/2024#, {10.0}.Concat(mCloses.Take(15)).ToArray())
+  TestData.AddPortfolio(1, {1}, 3)
+  TestData.AddPortfolio(2, {1, 2}, 3)
+  TestData.AddPortfolio(3, {1, 2}, 3)
+  AddConstraint(3, pmStruct.pmData.enumConstraintType.ConstrainGrossPosnTotal, "0.015")
+  Dim lnAlone As Integer = Run(1)
+  Dim lnFree As Integer = Run(2)
+  Dim lnLimited As Integer = Run(3)
+  Assert.True(CLng(TestData.Stored(lnFree, "number_of_trades")) > 2L)
+  Assert.Equal(2L, TestData.Stored(lnLimited, "number_of_trades"))
+  Assert.Equal(CDbl(TestData.Stored(lnAlone, "net_profit")), CDbl(TestData.Stored(lnLimited, "net_profit")), 6)
+  Dim lsLog As String = CStr(dspDatabase.Scalar("SELECT content FROM analysis_tables WHERE analysis_id = @p0 AND table_name = 'TraceLog_meLogPE'", lnLimited))
+  Assert.Contains("BBB = ratio 0.025 exceeds limit 0.015", lsLog)
+ End Sub
+
+End Class
