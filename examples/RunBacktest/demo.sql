@@ -1019,3 +1019,32 @@ INSERT INTO strategy_parameters (strategy_id, name, description, param_type, val
  (10, 'Length', 'Moving average length', 1, '10', 0, 0, 0, 0);
 INSERT INTO constraints (constraint_id, portfolio_id, constraint_type) VALUES (10, 10, 9);
 INSERT INTO constraint_parameters (constraint_id, name, param_type, value) VALUES (10, 'Limit', 1, '1');
+-- Portfolio 11: the crossover on EEE, a stock priced in EUR (its bars those of AAA), in a USD portfolio.
+-- Its trades are valued in USD through exchange rate 10 (EUR->USD via EURUSD bid / EURUSD.A ask bars;
+-- investment_type 1: entry and exit prices each at their own date's rate).
+INSERT INTO instruments (instrument_id, symbol, description, exchange, category, asset_class, base_currency, point_value, min_move, conversion_rate_id, investment_type) VALUES
+ (10, 'EEE', 'Demo stock E (EUR)', 'DEMO', 2, 2, 'EUR', 1, 0.01, 10, 1);
+INSERT INTO instruments (instrument_id, symbol, description, category, asset_class, base_currency) VALUES
+ (11, 'EURUSD', 'EUR/USD bid', 6, 3, 'USD'),
+ (12, 'EURUSD.A', 'EUR/USD ask', 6, 3, 'USD');
+INSERT INTO price_variables (price_id, instrument_id, symbol, compression, compression_name, interval, volume_type) VALUES
+ (10, 10, 'EEE', 4, 'Daily', 0, 0),
+ (11, 11, 'EURUSD', 4, 'Daily', 0, 1),
+ (12, 12, 'EURUSD.A', 4, 'Daily', 0, 1);
+INSERT INTO price_bars (price_id, bar_date, open, high, low, close, volume)
+ SELECT 10, bar_date, open, high, low, close, volume FROM price_bars WHERE price_id = 1;
+INSERT INTO price_bars (price_id, bar_date, open, high, low, close) VALUES
+(11,'2023-12-29 00:00:00',1.1040,1.1040,1.1040,1.1040), (12,'2023-12-29 00:00:00',1.1042,1.1042,1.1042,1.1042),
+(11,'2024-04-01 00:00:00',1.0740,1.0740,1.0740,1.0740), (12,'2024-04-01 00:00:00',1.0742,1.0742,1.0742,1.0742),
+(11,'2024-07-01 00:00:00',1.0710,1.0710,1.0710,1.0710), (12,'2024-07-01 00:00:00',1.0712,1.0712,1.0712,1.0712),
+(11,'2024-10-01 00:00:00',1.1130,1.1130,1.1130,1.1130), (12,'2024-10-01 00:00:00',1.1132,1.1132,1.1132,1.1132);
+INSERT INTO exchange_rates (exchange_rate_id, from_currency, to_currency, symbol1, source1, inverse1) VALUES (10, 'EUR', 'USD', 'EURUSD', 0, 0);
+INSERT INTO portfolios (portfolio_id, name, currency) VALUES (11, 'Demo EUR stock', 'USD');
+INSERT INTO strategy_groups (group_id, portfolio_id, name, compression, compression_id) VALUES (11, 11, 'Stocks', 'Daily', 4);
+INSERT INTO strategy_group_settings (group_id, name, value) VALUES (11, 'TradeSizeFixed', '1'), (11, 'TradeSizeQuantity', '100'), (11, 'MaxBars', '20');
+INSERT INTO instrument_lists (list_id, name) VALUES (10, 'Demo EUR stock');
+INSERT INTO instrument_list_items (list_id, instrument_id) VALUES (10, 10);
+INSERT INTO group_instrument_lists (group_id, list_id) VALUES (11, 10);
+INSERT INTO strategies (strategy_id, group_id, name, strategy_type) VALUES (11, 11, 'MA crossover', 'EasyLanguage');
+INSERT INTO strategy_parameters (strategy_id, name, description, param_type, value, ranged, min_value, max_value, step) VALUES
+ (11, 'Length', 'Moving average length', 1, '10', 0, 0, 0, 0);

@@ -56,4 +56,37 @@ Public Class PortfolioComponentsTests
   Assert.Contains("BBB = ratio 0.025 exceeds limit 0.015", lsLog)
  End Sub
 
+
+ ''' <summary>A currency pair (bid and ".A" ask instruments, category Currency) with daily bars (volume type 1, as
+ ''' pcBacktestEnv looks them up): rate from 12/29/2023, newRate from 1/10/2024 (bid = ask); and the
+ ''' exchange_rates row converting from to to through it.</summary>
+ Private Sub AddExchangeRate(id As Integer, fromCurrency As String, toCurrency As String, rate As Double, newRate As Double)
+  Dim lsPair As String = fromCurrency & toCurrency
+  For Each lcLeg In {Tuple.Create(id, lsPair), Tuple.Create(id + 1, lsPair & ".A")}
+   dspDatabase.Execute("INSERT INTO instruments (instrument_id, symbol, category, asset_class, base_currency) VALUES (@p0, @p1, @p2, 3, @p3)",
+                       lcLeg.Item1, lcLeg.Item2, CInt(pmStruct.pmData.enumInstrumentCategory.Currency), toCurrency)
+   dspDatabase.Execute("INSERT INTO price_variables (price_id, instrument_id, symbol, compression, compression_name, volume_type) VALUES (@p0, @p0, @p1, @p2, 'Daily', 1)",
+                       lcLeg.Item1, lcLeg.Item2, CInt(pmStruct.pmData.enumCompression.EOD))
+   dspDatabase.Execute("INSERT INTO price_bars (price_id, bar_date, open, high, low, close) VALUES (@p0, @p1, @p2, @p2, @p2, @p2), (@p0, @p3, @p4, @p4, @p4, @p4)",
+                       lcLeg.Item1, #12/29/2023#, rate, #1/10/2024#, newRate)
+  Next
+  dspDatabase.Execute("INSERT INTO exchange_rates (exchange_rate_id, from_currency, to_currency, symbol1, source1) VALUES (@p0, @p1, @p2, @p3, 0)", id, fromCurrency, toCurrency, lsPair)
+ End Sub
+
+ ' A EUR stock (converted in units: each price at its date's rate) in a USD portfolio, EUR->USD 1.25 until
+ ' 1/10, then 1.5. The bars' trades: bought 1/8 at 12, sold 1/11 at 13: 100 x (13 x 1.5 - 12 x 1.25) = 450;
+ ' bought 1/18 at 12, sold 1/22 at 10.5: 100 x (10.5 - 12) x 1.5 = -225.
+ <Fact>
+ Public Sub ForeignInstrumentIsValuedAtTheStoredExchangeRates()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "EEE", #1/1/2024#, mCloses, "EUR")
+  AddExchangeRate(50, "EUR", "USD", 1.25, 1.5)
+  dspDatabase.Execute("UPDATE instruments SET conversion_rate_id = 50, investment_type = @p0 WHERE instrument_id = 1", CInt(pmStruct.pmData.ConversionTypeCode.Units))
+  TestData.AddPortfolio(1, {1}, 3)
+  Dim lnResult As Integer = Run(1)
+  Assert.Equal(2L, TestData.Stored(lnResult, "number_of_trades"))
+  Assert.Equal(450.0, CDbl(TestData.Stored(lnResult, "gross_profit")), 6)
+  Assert.Equal(225.0, CDbl(TestData.Stored(lnResult, "net_profit")), 6)
+ End Sub
+
 End Class
