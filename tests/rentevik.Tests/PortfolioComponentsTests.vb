@@ -89,4 +89,36 @@ Public Class PortfolioComponentsTests
   Assert.Equal(225.0, CDbl(TestData.Stored(lnResult, "net_profit")), 6)
  End Sub
 
+
+ ''' <summary>A components row naming a class of this test assembly (its file's full path).</summary>
+ Private Sub AddComponent(id As Integer, type As Integer, plugin As Type)
+  dspDatabase.Execute("INSERT INTO components (component_id, name, type, dll_name, dll_class) VALUES (@p0, @p1, @p2, @p3, @p4)",
+                      id, plugin.Name, type, plugin.Assembly.Location, plugin.FullName)
+ End Sub
+
+ Private Sub AddGroupComponentParameter(groupId As Integer, componentId As Integer, name As String, value As String)
+  dspDatabase.Execute("INSERT INTO group_component_parameters (group_id, component_id, name, param_type, value) VALUES (@p0, @p1, @p2, 1, @p3)",
+                      groupId, componentId, name, value)
+ End Sub
+
+ ' 2.4% of the 100000 equity buys 200 shares at the signal close 12 (first entry) and floor(2404.8 / 12) = 200
+ ' at the second: twice the fixed 100 shares' -50. At 0.01% no whole share is paid for: every entry is refused.
+ <Fact>
+ Public Sub MoneyManagementSizesOrRefusesTheOrders()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "AAA", #1/1/2024#, mCloses)
+  AddComponent(10, 2, GetType(PercentOfEquityMM))
+  For Each lcCase In {Tuple.Create(1, "2.4"), Tuple.Create(2, "0.01")}
+   TestData.AddPortfolio(lcCase.Item1, {1}, 3)
+   TestData.SetGroupSetting(lcCase.Item1, "MoneyManagementComponentID", "10")
+   AddGroupComponentParameter(lcCase.Item1, 10, "Percent", lcCase.Item2)
+  Next
+  Dim lnSized As Integer = Run(1)
+  Dim lnRefused As Integer = Run(2)
+  Assert.Equal(2L, TestData.Stored(lnSized, "number_of_trades"))
+  Assert.Equal(-100.0, CDbl(TestData.Stored(lnSized, "net_profit")), 6)
+  Assert.Equal(0L, TestData.Stored(lnRefused, "number_of_trades"))
+  Assert.Equal(0.0, CDbl(TestData.Stored(lnRefused, "net_profit")), 6)
+ End Sub
+
 End Class
