@@ -121,4 +121,32 @@ Public Class PortfolioComponentsTests
   Assert.Equal(0.0, CDbl(TestData.Stored(lnRefused, "net_profit")), 6)
  End Sub
 
+
+ ' A long trade bought at 12 on 1/8 that the crossover sells at 9 on 1/10 (-300), then one bought at 12 on
+ ' 1/18 and sold at 10.5 on 1/22 (-150).
+ Private ReadOnly mFalling As Double() = {10, 10, 10, 10, 12, 11, 9, 8, 7, 6, 6, 6, 12, 13, 10.5, 8}
+
+ ' A stop with a 99950 floor (component from this assembly) closes the first position at the open of 1/9
+ ' (11: -100) and blocks the second entry.
+ <Fact>
+ Public Sub PortfolioStopClosesThePositionAndBlocksTrading()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "AAA", #1/1/2024#, mFalling)
+  AddComponent(11, 3, GetType(EquityFloorStop))
+  TestData.AddPortfolio(1, {1}, 3)
+  TestData.AddPortfolio(2, {1}, 3)
+  Dim lnStop As Integer = dspDatabase.Insert("INSERT INTO portfolio_stops (portfolio_id, component_id) VALUES (2, 11)")
+  dspDatabase.Execute("INSERT INTO portfolio_stop_parameters (stop_id, name, param_type, value) VALUES (@p0, 'Floor', 1, '99950')", lnStop)
+  Dim lnFree As Integer = Run(1)
+  Dim lnStopped As Integer = Run(2)
+  Assert.Equal(2L, TestData.Stored(lnFree, "number_of_trades"))
+  Assert.Equal(-450.0, CDbl(TestData.Stored(lnFree, "net_profit")), 6)
+  Assert.Equal(1L, TestData.Stored(lnStopped, "number_of_trades"))
+  Assert.Equal(-100.0, CDbl(TestData.Stored(lnStopped, "net_profit")), 6)
+  ' Valued at the 1/9 open (11) the position leaves 99900: the stop closes it there and cancels the 1/17 entry.
+  Dim lsLog As String = CStr(dspDatabase.Scalar("SELECT content FROM analysis_tables WHERE analysis_id = @p0 AND table_name = 'TraceLog_meLogPS'", lnStopped))
+  Assert.Contains("Equity floor Triggered - equity 99900 on 2024-01-09", lsLog)
+  Assert.Contains("AAA Entry Order Cancelled", lsLog)
+ End Sub
+
 End Class

@@ -34,3 +34,52 @@ Public Class PercentOfEquityMM
  End Function
 
 End Class
+
+''' <summary>Portfolio stop: once the portfolio's equity is below Floor it blocks trading for good.</summary>
+Public Class EquityFloorStop
+ Implements IpmPortfolioStopCalculation
+
+ Private mFloor As Double
+ Private mBlocked As Boolean
+ Private mEquity As Double
+
+ Public ReadOnly Property Name As String = "Equity floor" Implements IpmPortfolioStopCalculation.Name
+ Public ReadOnly Property Description As String = "Blocks trading below an equity floor" Implements IpmPortfolioStopCalculation.Description
+ Public ReadOnly Property FirstBarOfPeriod As Boolean = False Implements IpmPortfolioStopCalculation.FirstBarOfPeriod
+
+ Public ReadOnly Property ParameterList As exParameterRecord() Implements IpmPortfolioStopCalculation.ParameterList
+  Get
+   Return {New exParameterRecord With {.Name = "Floor", .PType = exParamType.EX_REAL_PARAM, .Value = mFloor}}
+  End Get
+ End Property
+
+ Public ReadOnly Property TraceValues As exTraceValue() Implements IpmPortfolioStopCalculation.TraceValues
+  Get
+   Return {New exTraceValue With {.VarName = "Equity", .VarValue = mEquity.ToString(CultureInfo.InvariantCulture)}}
+  End Get
+ End Property
+
+ Public ReadOnly Property BlockTrading As Boolean Implements IpmPortfolioStopCalculation.BlockTrading
+  Get
+   Return mBlocked
+  End Get
+ End Property
+
+ Public Sub Initialize() Implements IpmPortfolioStopCalculation.Initialize
+  mBlocked = False
+ End Sub
+
+ Public Sub SetParameterValue(name As String, value As String) Implements IpmPortfolioStopCalculation.SetParameterValue
+  If name = "Floor" Then mFloor = Double.Parse(value, CultureInfo.InvariantCulture)
+ End Sub
+
+ Public Sub SetCurrentPortStopDate(barDate As Date) Implements IpmPortfolioStopCalculation.SetCurrentPortStopDate
+ End Sub
+
+ Public Function ProcessPortfolioBar(equity As exPortfolioEquityRecord) As String Implements IpmPortfolioStopCalculation.ProcessPortfolioBar
+  mEquity = equity.Equity
+  If mEquity < mFloor Then mBlocked = True
+  Return String.Format(CultureInfo.InvariantCulture, "equity {0} on {1:yyyy-MM-dd}", mEquity, equity.BarDate)
+ End Function
+
+End Class
