@@ -149,4 +149,42 @@ Public Class PortfolioComponentsTests
   Assert.Contains("AAA Entry Order Cancelled", lsLog)
  End Sub
 
+
+ ' BBB closes at twice AAA's closes, so ranked by the last close it is first (percentile 100) and AAA
+ ' second (50). Alone, AAA gives -50 and BBB -100.
+ <Fact>
+ Public Sub RankingLetsOnlyTheAllowedInstrumentsTrade()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "AAA", #1/1/2024#, mCloses)
+  TestData.AddStock(2, "BBB", #1/1/2024#, mCloses.Select(Function(c) c * 2).ToArray())
+  AddComponent(12, 4, GetType(LastCloseRanking))
+  ' Filter by position (method 0): the first only; by percentile (method 1): 50 and above.
+  For Each lcCase In {Tuple.Create(1, "0", "1"), Tuple.Create(2, "1", "50"), Tuple.Create(3, "1", "60")}
+   TestData.AddPortfolio(lcCase.Item1, {1, 2}, 3)
+   For Each lcSetting In {Tuple.Create("RankingComponentID", "12"), Tuple.Create("RankingCompression", CInt(pmStruct.pmData.conBarUnit.Daily).ToString()),
+                          Tuple.Create("RankingCalcCompression", CInt(pmStruct.pmData.enumCompression.EOD).ToString()), Tuple.Create("RankingBarsRequired", "1"),
+                          Tuple.Create("RankingFilterMethod", lcCase.Item2), Tuple.Create("RankingFilterLimit", lcCase.Item3)}
+    TestData.SetGroupSetting(lcCase.Item1, lcSetting.Item1, lcSetting.Item2)
+   Next
+  Next
+  TestData.AddPortfolio(4, {1, 2}, 3)
+  Dim lnFirst As Integer = Run(1)
+  Dim lnHalf As Integer = Run(2)
+  Dim lnTop As Integer = Run(3)
+  Dim lnFree As Integer = Run(4)
+  Assert.Equal(4L, TestData.Stored(lnFree, "number_of_trades"))
+  Assert.Equal(-150.0, CDbl(TestData.Stored(lnFree, "net_profit")), 6)
+  For Each lnOnlyBBB As Integer In {lnFirst, lnTop}
+   Assert.Equal(2L, TestData.Stored(lnOnlyBBB, "number_of_trades"))
+   Assert.Equal(-100.0, CDbl(TestData.Stored(lnOnlyBBB, "net_profit")), 6)
+  Next
+  Assert.Equal(4L, TestData.Stored(lnHalf, "number_of_trades"))
+  Assert.Equal(-150.0, CDbl(TestData.Stored(lnHalf, "net_profit")), 6)
+  ' The allowed symbols of each ranking, best first, are kept with the result.
+  Dim lsRanked As Func(Of Integer, String) = Function(id) CStr(dspDatabase.Scalar("SELECT content FROM analysis_tables WHERE analysis_id = @p0 AND table_name = 'TraceLog_meLogRank'", id))
+  Assert.Contains("<LogString>BBB</LogString>", lsRanked(lnFirst))
+  Assert.DoesNotContain("AAA", lsRanked(lnFirst))
+  Assert.Contains("<LogString>BBB,AAA</LogString>", lsRanked(lnHalf))
+ End Sub
+
 End Class

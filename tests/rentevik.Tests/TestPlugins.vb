@@ -83,3 +83,65 @@ Public Class EquityFloorStop
  End Function
 
 End Class
+
+''' <summary>Ranking: each symbol's value is its last close (high values are better), ranked daily on the
+''' group's own bars; every symbol may trade, so only the group's filter limits them.</summary>
+Public Class LastCloseRanking
+ Implements IpmRankingCalculation
+
+ Private mClose As Double
+
+ Public ReadOnly Property Name As String = "Last close" Implements IpmRankingCalculation.Name
+ Public ReadOnly Property Description As String = "Ranks by the last close" Implements IpmRankingCalculation.Description
+ Public ReadOnly Property ParameterList As exParameterRecord() = {} Implements IpmRankingCalculation.ParameterList
+ Public ReadOnly Property BarsRequired As Integer = 1 Implements IpmRankingCalculation.BarsRequired
+ Public ReadOnly Property Compression As Integer = pmStruct.pmData.conBarUnit.Daily Implements IpmRankingCalculation.Compression
+ Public ReadOnly Property MinuteBars As Integer = 0 Implements IpmRankingCalculation.MinuteBars
+ Public ReadOnly Property CalcCompression As Integer = pmStruct.pmData.enumCompressionTypes.Daily Implements IpmRankingCalculation.CalcCompression
+ Public ReadOnly Property CalcMinuteBars As Integer = 0 Implements IpmRankingCalculation.CalcMinuteBars
+ Public ReadOnly Property FilterMethod As Integer = 0 Implements IpmRankingCalculation.FilterMethod
+ Public ReadOnly Property FilterLimit As Double = 0 Implements IpmRankingCalculation.FilterLimit
+ Public ReadOnly Property HighValuesAreBetter As Boolean = True Implements IpmRankingCalculation.HighValuesAreBetter
+ Public ReadOnly Property PerformanceCalculationsEnabled As Boolean = False Implements IpmRankingCalculation.PerformanceCalculationsEnabled
+ Public ReadOnly Property RefDataSeriesList As New List(Of Integer) Implements IpmRankingCalculation.RefDataSeriesList
+ Public ReadOnly Property GetSysGroupVariables As exVariableValue() = {} Implements IpmRankingCalculation.GetSysGroupVariables
+ Public ReadOnly Property GetPortfolioVariables As exVariableValue() = {} Implements IpmRankingCalculation.GetPortfolioVariables
+
+ Public ReadOnly Property GetRankingValue As Double Implements IpmRankingCalculation.GetRankingValue
+  Get
+   Return mClose
+  End Get
+ End Property
+
+ Public ReadOnly Property TraceValues As exTraceValue() Implements IpmRankingCalculation.TraceValues
+  Get
+   Return {New exTraceValue With {.VarName = "Close", .VarValue = mClose.ToString(CultureInfo.InvariantCulture)}}
+  End Get
+ End Property
+
+ Public Sub Initialize(groupID As Integer) Implements IpmRankingCalculation.Initialize
+ End Sub
+ Public Sub EnableQALog(logFile As String) Implements IpmRankingCalculation.EnableQALog
+ End Sub
+ Public Sub SetParameterValue(name As String, value As String) Implements IpmRankingCalculation.SetParameterValue
+ End Sub
+ Public Sub InitializeSymbolPerformance() Implements IpmRankingCalculation.InitializeSymbolPerformance
+ End Sub
+ Public Sub SetSymbolPerformance(performance As exStrategyGroupSymbolPerformanceRecord) Implements IpmRankingCalculation.SetSymbolPerformance
+ End Sub
+ Public Sub SetReferencePriceBars(dataSeries As Integer, symbol As String, bars As List(Of exPriceBarRecord)) Implements IpmRankingCalculation.SetReferencePriceBars
+ End Sub
+ Public Sub SetPortfolioVariables(vars As exVariableValue()) Implements IpmRankingCalculation.SetPortfolioVariables
+ End Sub
+ Public Sub SetSysGroupVariables(vars As exVariableValue()) Implements IpmRankingCalculation.SetSysGroupVariables
+ End Sub
+
+ Public Sub SetRankingPriceBars(bars As List(Of exPriceBarRecord), instrument As exInstrumentRecord, currentBar As Integer) Implements IpmRankingCalculation.SetRankingPriceBars
+  mClose = bars(bars.Count - 1).closePrice
+ End Sub
+
+ Public Function AllowTrading() As Boolean Implements IpmRankingCalculation.AllowTrading
+  Return True
+ End Function
+
+End Class
