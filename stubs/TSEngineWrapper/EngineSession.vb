@@ -1,7 +1,8 @@
 ' STAND-IN for the strategy engine (a trading platform's analysis engine that cannot be had here). It does the
 ' plain minimum that lets the library's own code run:
 ' - LoadData keeps the groups and reads each security's bars, warm-up included, from the project's database
-'   (pmDataSetProviders.PriceBar, price ID = security ID \ 10000); IDataAccess serves them as 56-byte records.
+'   (pmDataSetProviders.PriceBar, price ID = security ID \ 10000); IDataAccess serves them as 56-byte records,
+'   and a security's trading sessions from its instrument's session_start / session_end (Monday to Friday).
 ' - RunAll walks the bar dates in ascending order; per date and group it raises OnBarStart, fills the pending
 '   orders at the open (OnPreFillOrder, OnOrderFilled), lets every strategy place its orders (OnPreNewOrder, then
 '   OnNewOrder) and raises OnBarEnd, carrying out the commands the handlers add.
@@ -162,8 +163,16 @@ Namespace TSEngineWrapper
    Return target
   End Function
 
+  ''' <summary>Monday to Friday sessions from the instrument's session_start to session_end (HHMM); none when it has no end.</summary>
   Public Function GetTradingSessions(id As SecurityID) As IList(Of TradingSession) Implements IDataAccess.GetTradingSessions
-   Return New List(Of TradingSession)
+   Dim sessions As New List(Of TradingSession)
+   Dim rows As Data.DataTable = pmDataSetProviders.dspDatabase.Query("SELECT i.session_start, i.session_end FROM instruments i JOIN price_variables v ON v.instrument_id = i.instrument_id WHERE v.price_id = @p0", CInt(id.Value \ 10000UI))
+   If rows.Rows.Count = 0 OrElse CInt(rows.Rows(0)(1)) = 0 Then Return sessions
+   Dim startTime As Integer = CInt(rows.Rows(0)(0)), endTime As Integer = CInt(rows.Rows(0)(1))
+   For Each day As Date In Enumerable.Range(0, 5).Select(Function(k) #1/1/2024#.AddDays(k))   ' a Monday to Friday
+    sessions.Add(New TradingSession(day.AddHours(startTime \ 100).AddMinutes(startTime Mod 100), day.AddHours(endTime \ 100).AddMinutes(endTime Mod 100), True))
+   Next
+   Return sessions
   End Function
 
   Public Sub [Stop]() Implements ITSEngineSession.Stop

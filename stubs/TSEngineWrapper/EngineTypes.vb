@@ -144,6 +144,11 @@ Namespace TSEngineWrapper
   Public ReadOnly Property Start As Date
   Public ReadOnly Property [End] As Date
   Public ReadOnly Property Reset As Boolean
+  Friend Sub New(sessionStart As Date, sessionEnd As Date, isReset As Boolean)
+   Start = sessionStart
+   [End] = sessionEnd
+   Reset = isReset
+  End Sub
  End Class
 
  Public Class CSecurity

@@ -187,4 +187,23 @@ Public Class PortfolioComponentsTests
   Assert.Contains("<LogString>BBB,AAA</LogString>", lsRanked(lnHalf))
  End Sub
 
+
+ ' A currency instrument with roll rates (price source 1), sessions ending at 17:00: each bar charges the
+ ' days since the previous bar (a Monday the Friday to Sunday) at the long rate of 0.01 per unit. The first
+ ' trade is held over 1/8-1/10 (3 days), the second over 1/18-1/21 (4 days): 7 x 0.01 x 100 = 7 off the -50.
+ <Fact>
+ Public Sub ForexPositionsPayTheStoredRollRates()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "FXA", #1/1/2024#, mCloses)
+  dspDatabase.Execute("UPDATE instruments SET category = @p0, asset_class = 3, price_source_id = @p1, session_start = 1700, session_end = 1700 WHERE instrument_id = 1",
+                      CInt(pmStruct.pmData.enumInstrumentCategory.Currency), CInt(pmStruct.pmData.enumPriceSource.RollRate))
+  For i As Integer = 0 To 37
+   dspDatabase.Execute("INSERT INTO roll_rates (instrument_id, rate_date, long_rate, short_rate) VALUES (1, @p0, 0.01, 0.02)", #12/25/2023#.AddDays(i))
+  Next
+  TestData.AddPortfolio(1, {1}, 3)
+  Dim lnResult As Integer = Run(1)
+  Assert.Equal(2L, TestData.Stored(lnResult, "number_of_trades"))
+  Assert.Equal(-57.0, CDbl(TestData.Stored(lnResult, "net_profit")), 6)
+ End Sub
+
 End Class
