@@ -763,8 +763,9 @@ Partial Public Class pcPortfolio
 
     Public Function PerformBacktest(theProgressReported As IProgressReporter) As List(Of Integer)
 
-        ' Clears any earlier cancel flag and message, so a previous cancel does not end this run.
-        bCancelRunning = False
+        ' Clears any earlier cancel flag and message, so a previous cancel does not end this run;
+        ' a user cancel that came before the engine started still does.
+        bCancelRunning = bUserCancelled
         mCancelMessage = ""
         WriteBacktestLog("Perform Backtest")
 
