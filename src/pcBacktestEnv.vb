@@ -445,54 +445,57 @@ Public Class pcBacktestEnv
   Dim lnResultID As Integer = mExecutionDSP.PrepareExecution(mStrategyParameters, mMMParameters, mRankingParameters, mPortfolioParameters, _
                                                              mPortfolioInstruments, mExchangeRates, mRollRates)
 
-  ' A cancel before the engine runs is thrown inside the Try, so the record is deleted as well.
+  ' This check and the one after the portfolio is built throw before the Try below. The record is
+  ' deleted here; the EndReporting calls do not run on this path.
+  If mCancelPending Then
+   mExecutionDSP.DeleteDetailItem(False, -1)
+   Throw New OperationCanceledException
+  End If
+
+  mPortfolioExec = New pcPortfolio(mPortfolioDSP, False, False, False, False, String.Empty, False, Nothing, Nothing)
+
+  Dim loExecRecord As PortfolioExecutionRecord = mExecutionDSP.GetPortfolioExecutionRecord()
+  mPortfolioExec.Name = loExecRecord.Name
+  mPortfolioExec.ExecutionDescription = mExecutionDSP.Description
+  mPortfolioExec.BacktestingRange = mBacktestingRange
+  mPortfolioExec.PortfolioID = mExecutionDSP.Portfolio
+  mPortfolioExec.ExecutionID = mExecutionDSP.DetailId
+  mPortfolioExec.BaseCurrency = loExecRecord.BaseCurrency
+  mPortfolioExec.CurrencySymbol = loExecRecord.CurrencySymbol
+  mPortfolioExec.CurrencyFormat = loExecRecord.CurrencyFormat
+  mPortfolioExec.CurrencyCulture = dspBase.GetCurrencyCultureInfo(loExecRecord.CurrencyFormat)
+  mPortfolioExec.InitialCapital = loExecRecord.InitCapital
+  mPortfolioExec.SharpePeriod = pmStruct.Data.PeriodType.FromString(loExecRecord.SharpePeriod)
+  mPortfolioExec.RiskFreeRateAnnual = loExecRecord.RiskFreeRate
+  mPortfolioExec.PortfolioIterations = loExecRecord.ParameterIterations
+  mPortfolioExec.IntradayTrading = loExecRecord.IntradayTrading
+  mPortfolioExec.ExcludedInstrumentsDesc = mExecutionDSP.ExcludedInstrumentsDesc
+  mPortfolioExec.SaveOptimizationSummaryOnly = Not loExecRecord.ResultsSaved
+  mPortfolioExec.Constraints = LoadPortfolioConstraints(mPortfolioExec)
+  mPortfolioExec.PortfolioStops = LoadPortfolioStops()
+  ' Starting optimisation parameters are only loaded when the record has more than one parameter
+  ' iteration.
+  If loExecRecord.ParameterIterations > 1 Then
+   mPortfolioExec.InitialOptimizationParameters = mExecutionDSP.GetPortfolioOptimizationParameters()
+  End If
+
+  Dim loInstruments As List(Of pcInstrument) = GetPortfolioInstruments()
+  mPortfolioExec.Instruments = loInstruments
+  mPortfolioExec.StrategyGroups = LoadStrategyGroups(mPortfolioExec, loInstruments)
+  mPortfolioExec.ExchangeRates = LoadExchangeRates(loExecRecord.BaseCurrency)
+  mPortfolioExec.RollRates = LoadRollRates()
+  mPortfolioExec.CurrentTradingMode = enumTradingMode.Backtest
+  ' Nothing leaves the portfolio's charting instruments unset.
+  If Not IsNothing(mChartingInstrList) Then
+   mPortfolioExec.ChartingInstruments = mChartingInstrList.ToArray()
+  End If
+
+  If mCancelPending Then
+   mExecutionDSP.DeleteDetailItem(False, -1)
+   Throw New OperationCanceledException
+  End If
+
   Try
-   If mCancelPending Then
-    Throw New OperationCanceledException
-   End If
-
-   mPortfolioExec = New pcPortfolio(mPortfolioDSP, False, False, False, False, String.Empty, False, Nothing, Nothing)
-
-   Dim loExecRecord As PortfolioExecutionRecord = mExecutionDSP.GetPortfolioExecutionRecord()
-   mPortfolioExec.Name = loExecRecord.Name
-   mPortfolioExec.ExecutionDescription = mExecutionDSP.Description
-   mPortfolioExec.BacktestingRange = mBacktestingRange
-   mPortfolioExec.PortfolioID = mExecutionDSP.Portfolio
-   mPortfolioExec.ExecutionID = mExecutionDSP.DetailId
-   mPortfolioExec.BaseCurrency = loExecRecord.BaseCurrency
-   mPortfolioExec.CurrencySymbol = loExecRecord.CurrencySymbol
-   mPortfolioExec.CurrencyFormat = loExecRecord.CurrencyFormat
-   mPortfolioExec.CurrencyCulture = dspBase.GetCurrencyCultureInfo(loExecRecord.CurrencyFormat)
-   mPortfolioExec.InitialCapital = loExecRecord.InitCapital
-   mPortfolioExec.SharpePeriod = pmStruct.Data.PeriodType.FromString(loExecRecord.SharpePeriod)
-   mPortfolioExec.RiskFreeRateAnnual = loExecRecord.RiskFreeRate
-   mPortfolioExec.PortfolioIterations = loExecRecord.ParameterIterations
-   mPortfolioExec.IntradayTrading = loExecRecord.IntradayTrading
-   mPortfolioExec.ExcludedInstrumentsDesc = mExecutionDSP.ExcludedInstrumentsDesc
-   mPortfolioExec.SaveOptimizationSummaryOnly = Not loExecRecord.ResultsSaved
-   mPortfolioExec.Constraints = LoadPortfolioConstraints(mPortfolioExec)
-   mPortfolioExec.PortfolioStops = LoadPortfolioStops()
-   ' Starting optimisation parameters are only loaded when the record has more than one parameter
-   ' iteration.
-   If loExecRecord.ParameterIterations > 1 Then
-    mPortfolioExec.InitialOptimizationParameters = mExecutionDSP.GetPortfolioOptimizationParameters()
-   End If
-
-   Dim loInstruments As List(Of pcInstrument) = GetPortfolioInstruments()
-   mPortfolioExec.Instruments = loInstruments
-   mPortfolioExec.StrategyGroups = LoadStrategyGroups(mPortfolioExec, loInstruments)
-   mPortfolioExec.ExchangeRates = LoadExchangeRates(loExecRecord.BaseCurrency)
-   mPortfolioExec.RollRates = LoadRollRates()
-   mPortfolioExec.CurrentTradingMode = enumTradingMode.Backtest
-   ' Nothing leaves the portfolio's charting instruments unset.
-   If Not IsNothing(mChartingInstrList) Then
-    mPortfolioExec.ChartingInstruments = mChartingInstrList.ToArray()
-   End If
-
-   If mCancelPending Then
-    Throw New OperationCanceledException
-   End If
-
    mPortfolioExec.ProgressReporterOperationDetail = theProgressReporterSecondary
 
    ' The genetic branch hands control to SetGAControl and does not call InitializeExecution here.
