@@ -4,7 +4,7 @@ Imports pmStruct.pmData
 ''' <summary>
 ''' A strategy group's trading settings, read once from the group's setting rows in the database
 ''' (dspSystemGroup.GetInfoValue). A missing or empty setting takes its default. The names, their
-''' meanings and defaults are listed in notes/group-settings.md.
+''' meanings and defaults are listed in the README (Strategy-group settings).
 ''' </summary>
 Public Class pcStrategyGroupProperties
 

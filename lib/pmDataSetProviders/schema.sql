@@ -116,7 +116,7 @@ CREATE TABLE strategy_groups (
  volume_type INTEGER NOT NULL DEFAULT 0
 );
 
--- Named group settings (names listed by helper rentevik in notes/group-settings.md).
+-- Named group settings (the README lists the names, under Strategy-group settings).
 CREATE TABLE strategy_group_settings (
  group_id INTEGER NOT NULL,
  name TEXT NOT NULL,
