@@ -41,25 +41,6 @@ Public Class HostOptionsTests
   End Sub
  End Class
 
- ''' <summary>pcBacktestEnv set up as TestData.RunBacktest does, run with the reporters given.</summary>
- Private Shared Function NewEnv(portfolioId As Integer, first As Date, last As Date) As pcBacktestEnv
-  Dim loPortfolio As New dspPortfolio
-  loPortfolio.LoadDetails(portfolioId)
-  Dim loEnv As New pcBacktestEnv(loPortfolio)
-  loEnv.BacktestSymbols = New List(Of SymbolInfoRec)
-  For Each loGroup As dspSystemGroup In loPortfolio.SystemGroups
-   For Each loList As dspInstrumentList In loGroup.InstrumentLists
-    For Each loInstr As InstrumentRecord In loList.Instruments
-     loEnv.BacktestSymbols.Add(New SymbolInfoRec With {.iSystemGroupID = loGroup.DetailId, .iInstrumentID = loInstr.ID, .sSymbol = loInstr.Symbol,
-                                                       .sBaseCurrency = loInstr.BaseCurrency, .iCategoryID = loInstr.InstrumentCategory, .iPriceSourceID = loInstr.PriceSourceID})
-    Next
-   Next
-  Next
-  loEnv.ExcludedInstrumentList = New List(Of SystemGroupPriceRequest)
-  loEnv.SetupHistoryRange(first, last)
-  Return loEnv
- End Function
-
  Private Shared Function ExecutionCount() As Long
   Return CLng(dspDatabase.Scalar("SELECT COUNT(*) FROM executions"))
  End Function
@@ -69,7 +50,7 @@ Public Class HostOptionsTests
   TestData.NewDatabase()
   TestData.AddStock(1, "TST", #1/1/2024#, mCloses)
   TestData.AddPortfolio(1, {1}, 3)
-  Dim loEnv As pcBacktestEnv = NewEnv(1, #1/1/2024#, #1/22/2024#)
+  Dim loEnv As pcBacktestEnv = TestData.NewEnv(1, #1/1/2024#, #1/22/2024#)
   Dim loReporter As New CancellingReporter With {.Env = loEnv, .CancelAtBar = 5}
 
   Assert.Throws(Of OperationCanceledException)(Sub() loEnv.Run(loReporter, Nothing, Nothing))
@@ -84,7 +65,7 @@ Public Class HostOptionsTests
   TestData.NewDatabase()
   TestData.AddStock(1, "TST", #1/1/2024#, mCloses)
   TestData.AddPortfolio(1, {1}, 3)
-  Dim loEnv As pcBacktestEnv = NewEnv(1, #1/1/2024#, #1/22/2024#)
+  Dim loEnv As pcBacktestEnv = TestData.NewEnv(1, #1/1/2024#, #1/22/2024#)
   Dim loReporter As New CancellingReporter With {.Env = loEnv, .CancelAtBar = 0}
 
   Assert.Throws(Of OperationCanceledException)(Sub() loEnv.Run(loReporter, Nothing, Nothing))
@@ -97,7 +78,7 @@ Public Class HostOptionsTests
   TestData.NewDatabase()
   TestData.AddStock(1, "TST", #1/1/2024#, mCloses)
   TestData.AddPortfolio(1, {1}, 3)
-  Dim loEnv As pcBacktestEnv = NewEnv(1, #1/1/2024#, #1/22/2024#)
+  Dim loEnv As pcBacktestEnv = TestData.NewEnv(1, #1/1/2024#, #1/22/2024#)
   Dim loMain As New CancellingReporter With {.CancelAtBar = -1}
   ' The secondary reporter is started after the portfolio is built, just before the backtest.
   Dim loSecondary As New CancellingReporter With {.Env = loEnv, .CancelAtBar = 0}

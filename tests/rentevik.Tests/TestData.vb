@@ -55,9 +55,8 @@ Public Module TestData
   dspDatabase.Execute("INSERT OR REPLACE INTO strategy_group_settings (group_id, name, value) VALUES (@p0, @p1, @p2)", groupId, name, value)
  End Sub
 
- ''' <summary>Loads the portfolio, hands it to pcBacktestEnv with every instrument of its groups, lets setup adjust
- ''' the environment and runs it over the range.</summary>
- Public Function RunBacktest(portfolioId As Integer, first As Date, last As Date, Optional setup As Action(Of pcBacktestEnv) = Nothing) As pcBacktestEnv
+ ''' <summary>Loads the portfolio and hands it to pcBacktestEnv with every instrument of its groups and the range.</summary>
+ Public Function NewEnv(portfolioId As Integer, first As Date, last As Date) As pcBacktestEnv
   Dim loPortfolio As New dspPortfolio
   loPortfolio.LoadDetails(portfolioId)
   Dim loEnv As New pcBacktestEnv(loPortfolio)
@@ -73,6 +72,12 @@ Public Module TestData
   loEnv.BacktestSymbols = loSymbols
   loEnv.ExcludedInstrumentList = New List(Of SystemGroupPriceRequest)
   loEnv.SetupHistoryRange(first, last)
+  Return loEnv
+ End Function
+
+ ''' <summary>NewEnv, then setup may adjust the environment before it runs.</summary>
+ Public Function RunBacktest(portfolioId As Integer, first As Date, last As Date, Optional setup As Action(Of pcBacktestEnv) = Nothing) As pcBacktestEnv
+  Dim loEnv As pcBacktestEnv = NewEnv(portfolioId, first, last)
   If setup IsNot Nothing Then setup(loEnv)
   loEnv.Run(Nothing, Nothing, Nothing)
   Return loEnv
