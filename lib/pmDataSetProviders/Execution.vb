@@ -448,9 +448,10 @@ Namespace pmDataSetProviders
    Return Double.Parse(CStr(loValue), CultureInfo.InvariantCulture)
   End Function
 
-  ''' <summary>The group's prices: its trading instruments', then those of reference instruments not traded.</summary>
+  ''' <summary>The group's prices: its trading instruments', then those of reference instruments not traded; Nothing when it has none.</summary>
   Public Function GetSysGrpPrices(ByVal groupId As Integer) As SystemGroupPriceIDS()
-   Return GroupPrices(groupId).ToArray()
+   Dim loPrices As List(Of SystemGroupPriceIDS) = GroupPrices(groupId)
+   Return If(loPrices.Count = 0, Nothing, loPrices.ToArray())
   End Function
 
   Private Function GroupPrices(ByVal groupId As Integer) As List(Of SystemGroupPriceIDS)

@@ -22,4 +22,12 @@ Public Class BacktestTests
   Assert.Equal(1L, dspDatabase.Scalar("SELECT COUNT(*) FROM executions WHERE execution_id = @p0", loEnv.ExecutionID))
  End Sub
 
+ <Fact>
+ Public Sub GroupWithoutInstrumentsFailsWithTheSymbolsMissingError()
+  TestData.NewDatabase()
+  TestData.AddPortfolio(1, {}, 3)
+  Dim loError As pcException = Assert.Throws(Of pcException)(Sub() TestData.RunBacktest(1, #1/1/2024#, #1/22/2024#))
+  Assert.Equal("Strategy group Group has no symbols.", loError.Message)
+ End Sub
+
 End Class
