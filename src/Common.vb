@@ -66,7 +66,7 @@ Imports pmError
     End Sub
 
     Public Sub New(ByVal Message As String, ByVal Inner As Exception)
-        MyBase.New(Message)
+        MyBase.New(Message, Inner)
     End Sub
 
 End Class
