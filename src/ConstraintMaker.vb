@@ -127,7 +127,7 @@ Public Class ConstraintMaker
         ' Skips the declaration, comments and any outer elements until the first Constraint
         ' element.
         While Not (XML.NodeType = XmlNodeType.Element And XML.Name = "Constraint")
-            XML.Read()
+            If Not XML.Read() Then Exit While
         End While
 
         'Load Info
