@@ -104,12 +104,19 @@ Namespace DataStructures
                 Return [date]
 
             Else
-                ' A weekend date moves forward to Monday, and days is reduced by one.
-                If [date].DayOfWeek = DayOfWeek.Saturday Then
+                ' A weekend date moves forward to Monday and days is reduced by one, or for a
+                ' negative count moves back to Friday and days is increased by one.
+                If days > 0 AndAlso [date].DayOfWeek = DayOfWeek.Saturday Then
                     [date] = [date].AddDays(2) : days = days - 1
 
-                ElseIf [date].DayOfWeek = DayOfWeek.Sunday Then
+                ElseIf days > 0 AndAlso [date].DayOfWeek = DayOfWeek.Sunday Then
                     [date] = [date].AddDays(1) : days = days - 1
+
+                ElseIf [date].DayOfWeek = DayOfWeek.Saturday Then
+                    [date] = [date].AddDays(-1) : days = days + 1
+
+                ElseIf [date].DayOfWeek = DayOfWeek.Sunday Then
+                    [date] = [date].AddDays(-2) : days = days + 1
                 End If
 
 
@@ -121,6 +128,11 @@ Namespace DataStructures
                 ' A remainder that would carry past Friday skips the weekend by adding 2 days.
                 If ([date].DayOfWeek + extraDays) > DayOfWeek.Friday Then
                     extraDays += 2
+                End If
+
+                ' A negative remainder that would carry back past Monday skips the weekend too.
+                If ([date].DayOfWeek + extraDays) < DayOfWeek.Monday Then
+                    extraDays -= 2
                 End If
 
                 Return [date].AddDays(extraDays)
