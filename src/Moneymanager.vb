@@ -14,7 +14,7 @@ Public Class MoneyManager
         Group = grp
         mComponentID = mmComponentID
         MMDLLObject = mmobj
-        mMMParameters = Nothing
+        mMMParameters = New List(Of pcParameter)
     End Sub
 
     Public Overridable ReadOnly Property Name() As String
