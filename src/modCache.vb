@@ -74,7 +74,7 @@ Public Class PMDataCollection(Of T)
         ' missing, Reader stays Nothing and Count is zero, so callers must check one of them
         ' before reading.
         If nFI.Exists Then
-            mFS = New FileStream(mFName, FileMode.Open)
+            mFS = New FileStream(mFName, FileMode.Open, FileAccess.Read, FileShare.Read)
             mRdr = New BinaryReader(mFS)
             Dim nLength As Long = nFI.Length
             mTotalRecs = CInt(nLength / mRecSize)
@@ -132,7 +132,7 @@ Public Class PMDataCollection(Of T)
 
     Public ReadOnly Property IsReadOnly() As Boolean Implements System.Collections.Generic.ICollection(Of T).IsReadOnly
         Get
-            Return False
+            Return mReadOnly
         End Get
     End Property
 
@@ -415,7 +415,9 @@ Public Class Cache
             sessionFileName = GetSessionFileName(securityId)
             ' WriteObject swallows every failure. If the list cannot be written, the provider
             ' is simply called again next time.
-            WriteObject(Of List(Of Tuple(Of Int32, Int32, Boolean)))(sessionFileName, sessionList)
+            If Not IsNothing(sessionList) Then
+                WriteObject(Of List(Of Tuple(Of Int32, Int32, Boolean)))(sessionFileName, sessionList)
+            End If
         End If
 
         Return sessionList
@@ -435,7 +437,7 @@ Public Class Cache
         Dim objectR As T = Nothing
         If File.Exists(fileName) Then
             Dim serializer As BinaryFormatter = New BinaryFormatter()
-            Using reader As FileStream = New FileStream(fileName, FileMode.Open)
+            Using reader As FileStream = New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read)
                 Try
                     objectR = serializer.Deserialize(reader)
                 Finally
@@ -537,7 +539,7 @@ Namespace DataManagement
         Public Function GetLIBPriceFS() As String
             Dim prcFileName As String = GetPriceFileName(True)
             Using writer As Stream = New FileStream(prcFileName, FileMode.Create)
-                m_DataProvider.GetPriceInfo(m_SecurityID, PriceStreamTypeEnum.PriceBar, writer)
+                m_DataProvider.GetPriceInfo(m_SecurityID, PriceStreamTypeEnum.LookInsideBar, writer)
                 writer.Close()
                 writer.Dispose()
             End Using
@@ -572,9 +574,9 @@ Namespace DataManagement
         Public Function GetPriceFilePattern(LIBprices As Boolean) As String
             Dim result As String = String.Empty
             If LIBprices = False Then
-                result = $"pm-{m_SecurityID.Value.ToString()}*.pb"
+                result = $"pm-{m_SecurityID.Value.ToString()}-*.pb"
             Else
-                result = $"pm-LIB-{m_SecurityID.Value.ToString()}*.pb"
+                result = $"pm-LIB-{m_SecurityID.Value.ToString()}-*.pb"
             End If
 
             Return result
@@ -644,6 +646,7 @@ Namespace DataManagement
                     strList.Add(recordEx.closePrice.ToString)
 
                     PexErrorLog.WriteTabbedData(strList, thePriceLogFilePathname)
+                    strList.Clear()
 
                 Next
 
@@ -802,7 +805,7 @@ Namespace DataManagement
             If mRunCount > 10 Then
                 mAverage = ((mAverage * 9) + mLastRunMilliseconds) / 10
             ElseIf mRunCount > 0 Then
-                mAverage = ((mAverage * mRunCount - 1) + mLastRunMilliseconds) / mRunCount
+                mAverage = ((mAverage * (mRunCount - 1)) + mLastRunMilliseconds) / mRunCount
             End If
             mRunCount += 1
         End Sub
