@@ -605,7 +605,7 @@ Partial Public Class pcCalculations
 	Public Sub setTScore(ByRef rec As pmStruct.pmData.TradeResultRecord, ByVal v As Double, ByVal df As Integer, ByVal alfaLevel As Double)
 		If Double.IsNaN(v) Then
 			rec.tScore = v
-			rec.Significance = Not v = 0
+			rec.Significance = False
 		Else
 			rec.tScore = v
 			' The significance table is created on first use and reused for later calls.
