@@ -1123,9 +1123,9 @@ Partial Public Class pcCalculations
             If rawTradeResults(portfolioIndex).MaxLoss = 0# Then
                 profitLossRatioValue = 0.0
             Else
-                ' There is no Abs here, so the sign depends on both NetProfit and MaxLoss; 2000
-                ' over -500 gives -4.
-                profitLossRatioValue = (rawTradeResults(portfolioIndex).NetProfit / rawTradeResults(portfolioIndex).MaxLoss)
+                ' Abs keeps the ratio positive whatever sign MaxLoss carries; 2000 over -500
+                ' gives 4.
+                profitLossRatioValue = Math.Abs(rawTradeResults(portfolioIndex).NetProfit / rawTradeResults(portfolioIndex).MaxLoss)
             End If
 
             arrayToBind(rowIterator) = mFormatter.Format(profitLossRatioValue, 2, "")
