@@ -430,7 +430,7 @@ Partial Public Class pcCalculations
         field = 1
         For i = 0 To j
             Debug.Print("2042 Field = " & field)
-            If rawTradeResults.Item(i).MaxTradeRunupDate.ToOADate = 0.0# Then
+            If rawTradeResults.Item(i).MaxTradeRunupPctDate.ToOADate = 0.0# Then
                 data(field) = ""
             Else
                 data(field) = mFormatter.FormatInvariant(rawTradeResults.Item(i).MaxTradeRunupPctDate.ToOADate)
