@@ -385,8 +385,9 @@ Partial Public Class pcCalculations
         newRow.Item("Value") = mFormatter.FormatPercentage(doubleValue, pmResources.Properties.Resources.DISPLAY_NOT_AVAILABLE)
         newRow.Item("ValueDec") = doubleValue
 
-        newRow.Item("TooltipText") = pmResources.Properties.Resources.STR_REPORT_AVERAGE_ANNUAL_RETURN_PCT
+        newRow.Item("TooltipText") = pmResources.Properties.Resources.STR_REPORT_AVERAGE_ANNUAL_RETURN_PCT_DESC
 
+        newRow.Item("CurrencyField") = False
         newRow.Item("DirectionalColor") = True
         dt.Rows.Add(newRow)
 

@@ -136,6 +136,7 @@ Namespace pmResources.Properties
   Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN As String = "Average Annual Return"
   Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN_DESC As String = "Average of the yearly returns."
   Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN_PCT As String = "Average Annual Return (%)"
+  Public Shared ReadOnly Property STR_REPORT_AVERAGE_ANNUAL_RETURN_PCT_DESC As String = "Average of the yearly percent returns."
   Public Shared ReadOnly Property STR_REPORT_AVERAGE_LOSING_TRADE_LENGTH As String = "   Average Losing Trade Length"
   Public Shared ReadOnly Property STR_REPORT_AVERAGE_LOSING_TRADE_LENGTH_DESC As String = "Average number of bars in losing trades."
   Public Shared ReadOnly Property STR_REPORT_AVERAGE_LOSS_DESC As String = "Gross loss divided by the number of losing trades."
