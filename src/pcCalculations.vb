@@ -73,9 +73,8 @@ Partial Public Class pcCalculations
             'trade by trade calc (all metric by calculator)
             CalcTradeResultsPass1(trtrade, rlist, htInstrumentIdxSearch, bWriteLog)
 
-            ' Records from DataRowToTradeRecord always have IsExit False. So every row with
-            ' nonzero commissions is added to each position whose PositionID equals the row's
-            ' TradeNumber.
+            ' Every entry row with nonzero commissions is added to each position whose PositionID
+            ' equals the row's TradeNumber.
             If trposConv IsNot Nothing AndAlso trtrade.IsExit = False AndAlso trtrade.Commissions <> 0 Then
                 For i = 0 To trposConv.Length - 1
                     If trtrade.PositionID = trposConv(i).PositionID Then
@@ -132,8 +131,13 @@ Partial Public Class pcCalculations
         rec.InstrumentCat = GetDBInteger(dr, "InstrumentCategory")
         rec.AssetClass = GetDBInteger(dr, "AssetClass")
         rec.TradeTypeDesc = GetDBString(dr, "Type")
-        ' Rows loaded here are never marked as exits.
-        rec.IsExit = False
+        ' Rows whose Type is a long or short exit are marked as exits.
+        Select Case rec.TradeTypeDesc
+            Case "Long Exit", Resources.DISPLAY_TRADE_TYPE_LONG_EXIT, "Short Exit", Resources.DISPLAY_TRADE_TYPE_SHORT_EXIT
+                rec.IsExit = True
+            Case Else
+                rec.IsExit = False
+        End Select
         rec.Price = GetDBDouble(dr, "Price")
         rec.Contracts = GetDBDouble(dr, "Quantity")
         rec.Commissions = GetDBDouble(dr, "Commissions")
