@@ -338,6 +338,7 @@ Public Class pcChartData
                 Catch ex As Exception
 
                     Dim errMsg As String = ex.Message
+                    pmError.PexErrorLog.Write(errMsg)
 
                 End Try
 
@@ -462,16 +463,15 @@ Public Class pcChartData
         For i = 0 To g.StrategyCount - 1
             Dim s = g.Strategy(i)
             Dim cnt As Integer = g.RefInstrumentCount
-            ' The count grows by RefInstrumentCount for every strategy. For example, 2
-            ' strategies with 3 reference instruments give 1 + 3 + 3 = 7 slots.
-            ci.PriceFilesCount += cnt
-            For k As Integer = 0 To g.RefInstrumentCount - 1
+            ' The count grows by one for each reference price actually added, so a price
+            ' already stored is not added again for a later strategy.
+            For k As Integer = 0 To cnt - 1
                 Dim pp As pcPrice
                 pp = g.RefInstPrices(k, instrID)
 
                 Dim needtoAdd As Boolean = False
                 For j As Integer = 0 To ci.PriceFilesCount - 1
-                    If ci.ChartPrice(i).mPriceID = pp.PriceID Then
+                    If ci.ChartPrice(j).mPriceID = pp.PriceID Then
                         needtoAdd = True ' if not symbol and price then add
                         Exit For
                     End If
@@ -493,7 +493,8 @@ Public Class pcChartData
                     prcRecord.mPriceInterval = g.RefInstBarInterval(k, instrID)
                     prcRecord.mPriceFileName = getExternalFilesPath(ci.ExecutionID, ci.AnalysisID) & grpPriceinstr1.FileName
                     prcRecord.mPriceFileShortName = getFileDirName(ci.ExecutionID, ci.AnalysisID) & grpPriceinstr1.FileName
-                    ci.SetChartPrice(k + 1, prcRecord)
+                    ci.PriceFilesCount += 1
+                    ci.SetChartPrice(ci.PriceFilesCount - 1, prcRecord)
                 End If
 
             Next
