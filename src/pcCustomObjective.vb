@@ -181,7 +181,7 @@ Public Class pcCustomObjective
         Public Overrides ReadOnly Property Message As String
 
             Get
-                Return pmResources.Properties.Resources.ERROR_PORTFOLIO_STOP_STRATEGY_DOES_NOT_EXIST
+                Return String.Format(pmResources.Properties.Resources.ERROR_PORTFOLIO_STOP_STRATEGY_DOES_NOT_EXIST, dllFileName)
             End Get
         End Property
 
