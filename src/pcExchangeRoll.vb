@@ -64,9 +64,9 @@ Public Class pcExchangeRoll
                 Return 0
             End If
             ' BinarySearch returns the index on an exact match and a negative value when the
-            ' date is absent. Both a miss and index 0 return 0 here.
+            ' date is absent. A miss returns 0 here.
             Dim nIndex As Integer = System.Array.BinarySearch(rrDate, rDate)
-            If nIndex < 1 Then
+            If nIndex < 0 Then
                 Return 0    'invalid date from GetRateOnDate. 
             Else
                 If bUseShortRate Then
@@ -82,13 +82,13 @@ Public Class pcExchangeRoll
             If rrDate IsNot Nothing Then
                 ' On a miss, BinarySearch returns -(insertion point) - 1. For five dates and a
                 ' date between entries 2 and 3, it returns -4, so n = 4 - 2 = 2, the entry
-                ' before the date. A result below 1 is raised to 1.
+                ' before the date. A result below 0 is raised to 0.
                 Dim n As Integer = System.Array.BinarySearch(rrDate, currDate)
-                If n < 1 Then
+                If n < 0 Then
                     n = (n * -1) - 2
-                    If n < 1 Then n = 1
+                    If n < 0 Then n = 0
                 End If
-                currentIndex = n - 1
+                currentIndex = n
                 LongRollRate = rr(n).LongRate
                 ShortRollRate = rr(n).ShortRate
             End If
