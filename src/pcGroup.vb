@@ -546,8 +546,8 @@ Public Class pcGroup
             'Add ranking symbol if Ranking is being done on a different timing
             If mRankingPricesDataSeries > 1 Then
                 ' The ranking series is above 1 only when InitializeGroupRankingPrices found a
-                ' free series. The ranking price slot is indexed here by trading symbol position.
-                AddRankingSymbol(theSymbol, mGroupRankingPrices(i))
+                ' free series. The ranking price slot is indexed here by group price position.
+                AddRankingSymbol(theSymbol, mGroupRankingPrices(mTradeInstrumentIdx(i)))
             End If
 
             theStrategyGroup.AddSecurity(theSymbol)
@@ -1893,12 +1893,12 @@ Public Class pcGroup
                 Dim txpid As Integer = 0
                 Dim dsi As Integer = 1
                 Dim si As UInteger = 0
-                ' RankValues(j).ID is an index into mGroupPrices. It is turned into that price's
-                ' ID and then into the primary security ID on stream 1. Only those IDs were
+                ' RankValues(j).ID is a trading symbol position. It is turned into that symbol's
+                ' price ID and then into the primary security ID on stream 1. Only those IDs were
                 ' registered in mSecurityRank, so ranks for any other stream are never stored.
                 For j As Integer = 0 To mRanking.RankValues.Length - 1
                     txpid = mRanking.RankValues(j).ID
-                    txpid = mGroupPrices(txpid).PriceID
+                    txpid = mGroupPrices(mTradeInstrumentIdx(txpid)).PriceID
                     si = CType(SetSymbolID(txpid, dsi), UInteger)
                     ' Securities the engine was not given are skipped silently rather than added.
                     If mSecurityRank.ContainsKey(si) Then
