@@ -65,7 +65,7 @@ Public Module pcMoneyManagement
                 theMMobj = Nothing
                 Dim sb As New System.Text.StringBuilder
                 sb.AppendFormat(pmResources.Properties.Resources.ERROR_MM_OBJECT_INVALID, componentID, theComponentInfo.DLLName)
-                Throw New pmError.Exceptions.DLLNameInvalidException(theComponentInfo.DLLName)
+                Throw New pmError.Exceptions.DLLNameInvalidException(sb.ToString)
             End Try
             If theMMobj Is Nothing Then
                 Return Nothing
