@@ -724,8 +724,10 @@ Partial Public Class pcPortfolio
                 Return mTraceLogConst
             Case pmStruct.pmData.enumTraceLogType.meLogRank
                 Return mTraceLogRank
+            Case pmStruct.pmData.enumTraceLogType.meLogPS
+                Return mTraceLogPS
         End Select
-        ' meLogPS and unknown types return Nothing, although meLogPS is still flushed above.
+        ' Unknown types return Nothing.
         Return Nothing
     End Function
 
