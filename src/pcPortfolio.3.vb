@@ -375,7 +375,7 @@ Partial Public Class pcPortfolio
                 ' re-optimization bar resets that group's inputs. Later bars compare unequal and
                 ' skip it.
                 If Me.mWFOptimizedParametersBarStartDate = curDate Then
-                    isCommandFired = ResetGroupInputsForWF(theRuntimeEventData, grp)
+                    isCommandFired = ResetGroupInputsForWF(theRuntimeEventData, grp) Or isCommandFired
                 End If
             End If
 
@@ -552,7 +552,7 @@ Partial Public Class pcPortfolio
         Positions.UpdateHighLoDaysOut(mCurrentBar)
 
         ' Here we are processing and initializing the portfolio stops at the EOD.
-        If Not IsPortStopsEnabled() Then
+        If IsPortStopsEnabled() Then
             Try
                 ' Update range parameters for portfolio stops where the value is based on
                 ' a range.  Also updates the adjusted stop value based on any previous

@@ -143,9 +143,10 @@ Public Class PortfolioComponentsTests
   Assert.Equal(-450.0, CDbl(TestData.Stored(lnFree, "net_profit")), 6)
   Assert.Equal(1L, TestData.Stored(lnStopped, "number_of_trades"))
   Assert.Equal(-100.0, CDbl(TestData.Stored(lnStopped, "net_profit")), 6)
-  ' Valued at the 1/9 open (11) the position leaves 99900: the stop closes it there and cancels the 1/17 entry.
+  ' At the end of 1/8, valued at the next open (11), the position leaves 99900: the stop closes it at that open
+  ' and cancels the 1/17 entry.
   Dim lsLog As String = CStr(dspDatabase.Scalar("SELECT content FROM analysis_tables WHERE analysis_id = @p0 AND table_name = 'TraceLog_meLogPS'", lnStopped))
-  Assert.Contains("Equity floor Triggered - equity 99900 on 2024-01-09", lsLog)
+  Assert.Contains("Equity floor Triggered - equity 99900 on 2024-01-08", lsLog)
   Assert.Contains("AAA Entry Order Cancelled", lsLog)
  End Sub
 
