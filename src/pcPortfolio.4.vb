@@ -34,6 +34,8 @@ Partial Public Class pcPortfolio
         Dim maxIterations As Integer
         Dim ValidationPath As Boolean
         Dim OptimizationReportLevel As Integer = 35
+        Dim theParamFileStream As System.IO.FileStream = Nothing
+        Dim theParamFileReader As System.IO.BinaryReader = Nothing
         Try
 
             maxIterations = mPortfolioIterations
@@ -87,8 +89,6 @@ Partial Public Class pcPortfolio
             Dim theReportFormatter As New ReportFormatter(tsiCustomization.Instance().UserCulture, tsiCustomization.Instance().UserCulture, tsiCustomization.Instance().USCulture)
 
             Dim theParamFile As String = ""
-            Dim theParamFileStream As System.IO.FileStream = Nothing
-            Dim theParamFileReader As System.IO.BinaryReader = Nothing
             Dim theCurrentParamOffset As Integer = 0
             Dim timeRemainingSpan As TimeSpan
             Dim timeRemainingString As String
@@ -402,6 +402,12 @@ Partial Public Class pcPortfolio
             mProgressReporter = Nothing
             mMainTask = Nothing
             mCurrentTask = Nothing
+            If Not IsNothing(theParamFileReader) Then
+                theParamFileReader.Close()
+            End If
+            If Not IsNothing(theParamFileStream) Then
+                theParamFileStream.Close()
+            End If
         End Try
     End Function
  
@@ -432,7 +438,7 @@ Partial Public Class pcPortfolio
 
     Public Property GAObjective() As String
         Get
-            GAObjective = mWFObjective
+            GAObjective = mGAObjective
         End Get
         Set(ByVal value As String)
             mGAObjective = value
