@@ -325,6 +325,13 @@ Partial Public Class pcPortfolio
             Write(ex.StackTrace)
             Write("===================================================")
             Throw
+        Finally
+            If Not parameterFileReader Is Nothing Then
+                parameterFileReader.Close()
+            End If
+            If Not parameterFileStream Is Nothing Then
+                parameterFileStream.Close()
+            End If
         End Try
         mLogWFEvents = False
         mProgressReporter = tempProgressReporter
