@@ -151,8 +151,8 @@ Partial Public Class pcPortfolio
             Me.GroupId = grp.GroupID
             Me.InstrumentID = prc.Instrument.InstrumentID
             Dim posList() As pcPositions.Position = port.Positions.CurrentPositions(Me.GroupId, Me.InstrumentID)
-            If Not posList Is Nothing Then
-                Dim positionType = posList(0).Type
+            If Not posList Is Nothing AndAlso posList.Length > 0 Then
+                Me.PosType = posList(0).Type
             End If
             Me.IsExit = Not theOrder.IsEntryOrder
             Me.IsShort = Not theOrder.IsLongOrder
