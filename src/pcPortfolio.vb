@@ -642,7 +642,7 @@ Partial Public Class pcPortfolio
             Return bUserCancelled
         End Get
         Set(newValue As Boolean)
-            bUserCancelled = True
+            bUserCancelled = newValue
         End Set
     End Property
 
