@@ -514,14 +514,14 @@ Public Class pcPositions
         Dim exitSignalType As Integer = CInt(ord.OrderFillType)
         Dim exitLong As Boolean = ord.IsLongOrder()
 
-        ' For a reversal the side comes from the order direction: a sell sets exitLong False,
-        ' anything else sets it True.
+        ' For a reversal the side comes from the order direction: a sell sets exitLong True,
+        ' anything else sets it False.
         If ord.OrderFillType = OrderFillTypeEnum.ofReversal Then
             signal = "Reversal"
             If ord.OrderDirection = OrderDirectionEnum.odSell Then
-                exitLong = False
-            Else
                 exitLong = True
+            Else
+                exitLong = False
             End If
         End If
 
@@ -1216,12 +1216,12 @@ Public Class pcPositions
     Public Function CalcRollRate(ByVal crID As Integer, ByVal bIsShort As Boolean, ByVal prevDate As Date, ByVal currDate As Date) As Double
 
         Dim res As Double = 0
-        Dim prevBarDateI As Integer = CInt(prevDate.ToOADate)
+        Dim prevBarDateI As Integer = CInt(prevDate.Date.ToOADate)
         ' Sums one rate per day from prevDate up to the day before currDate. Example: Monday to
         ' Thursday adds Monday, Tuesday and Wednesday. Equal dates add nothing.
-        Dim currBarDateI As Integer = CInt(currDate.ToOADate - 1)
+        Dim currBarDateI As Integer = CInt(currDate.Date.ToOADate - 1)
         For dtI As Integer = prevBarDateI To currBarDateI
-            res += Portfolio.RollRates.RollRate(crID, bIsShort, prevDate.AddDays(dtI - prevBarDateI))
+            res += Portfolio.RollRates.RollRate(crID, bIsShort, prevDate.Date.AddDays(dtI - prevBarDateI))
         Next
 
         Return res
