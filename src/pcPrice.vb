@@ -114,8 +114,8 @@ Public Class pcPrice
         mNextBarIDX = 0
         mCurrentBarIDX = -1
         mRankingBarIdx = 0
-        SetIntradayIndicatorTS()
         USE_MMF = 1
+        SetIntradayIndicatorTS()
     End Sub
 
     'this initializes the market data in the m_PriceData
@@ -123,13 +123,14 @@ Public Class pcPrice
 
         m_PriceData = New PMDataCollection(Of exPriceBarRecord)(sFileName)
         m_PriceData.InitializeReadOnly()
+        m_PriceBarIdx = -1
         mFirstBarIDX = mBarsRequired
         mLastBarIdx = m_PriceData.Count - 1
         mNextBarIDX = 0
         mCurrentBarIDX = -1
         mRankingBarIdx = 0
-        SetIntradayIndicatorTS()
         USE_MMF = 0
+        SetIntradayIndicatorTS()
 
         m_FirstDate = GetPriceBarDateFS(0)
         m_LastDate = GetPriceBarDateFS(mLastBarIdx)
@@ -144,6 +145,7 @@ Public Class pcPrice
         ' and the first and last dates as they were.
         m_PriceData = New PMDataCollection(Of exPriceBarRecord)(sFileName)
         m_PriceData.InitializeReadOnly()
+        m_PriceBarIdx = -1
         mFirstBarIDX = mBarsRequired
         mLastBarIdx = m_PriceData.Count - 1
         mRankingBarIdx = 0
@@ -185,7 +187,7 @@ Public Class pcPrice
 
             ' -2 means no finer bar is dated after this price bar.
             If iEnd = -2 Then
-                mLIBIdx.Add(idx, m_PriceData.Count - 1)
+                mLIBIdx.Add(idx, m_LIBPriceData.Count - 1)
                 iStart = m_LIBPriceData.Count
             ElseIf iEnd > 0 Then
                 iStart = iEnd + 1
@@ -494,9 +496,14 @@ Public Class pcPrice
                 End If
                 prevPBDate = pbar.PriceDate
             Next
+            If Not matchExactDate Then
+                barDateFound = prevPBDate
+                Return m_PriceData.Count - 1
+            End If
         End If
 
-        ' Reached when a scan runs off either end of the series.
+        ' Reached when a scan runs off the start of the series, or off the end when an exact
+        ' match is required.
         Return -1
 
     End Function
@@ -540,8 +547,8 @@ Public Class pcPrice
             Next
 
             If iEnd = -2 Then
-                mLIBIdx.Add(idx, mmfPrice.Count - 1)
-                iStart = mmfPrice.Count
+                mLIBIdx.Add(idx, mmfLIBPrice.Count - 1)
+                iStart = mmfLIBPrice.Count
             ElseIf iEnd > 0 Then
                 iStart = iEnd + 1
             End If
@@ -617,7 +624,7 @@ Public Class pcPrice
                 ResetHighLow(dExitPrice, dLIBHigh, dLIBLow)
                 'there is not a look inside bar for the current bar
                 'process the LIB bars checking for exit price
-                For i As Integer = iStart + 1 To iEnd
+                For i As Integer = iStart To iEnd
 
                     pbar = mmfLIBPrice.GetPriceBar(i)
                     If pbar.lowPrice <= dExitPrice And pbar.highPrice >= dExitPrice Then
@@ -648,7 +655,7 @@ Public Class pcPrice
             Else
                 'there is not a look inside bar for the current bar
                 'process the LIB bars
-                For i As Integer = iStart + 1 To iEnd
+                For i As Integer = iStart To iEnd
                     pbar = mmfLIBPrice.GetPriceBar(i)
                     ResetHighLow(pbar.lowPrice, dLIBHigh, dLIBLow)
                     ResetHighLow(pbar.highPrice, dLIBHigh, dLIBLow)
