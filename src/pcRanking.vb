@@ -316,14 +316,14 @@ Public Class pcRanking
             Return Nothing
         End If
         If mSG.RankingPrices Is Nothing Then
-            pr = mSG.Prices(tradingInstrumentIDX)
+            pr = mSG.Prices(mSG.TradingInstruments(tradingInstrumentIDX))
         Else
             ' if we are using separate pricebars for ranking
-            If mSG.RankingPrices(tradingInstrumentIDX) Is Nothing Then
+            If mSG.RankingPrices(mSG.TradingInstruments(tradingInstrumentIDX)) Is Nothing Then
                 ' skip this symbol, continue with next symbol
                 Return Nothing
             Else
-                pr = mSG.RankingPrices(tradingInstrumentIDX)
+                pr = mSG.RankingPrices(mSG.TradingInstruments(tradingInstrumentIDX))
             End If
         End If
 
@@ -745,8 +745,7 @@ Public Class pcRanking
     End Sub
 
     ''' <summary>
-    ''' Setting any parameter also clears the two-pass flag unless that parameter is 2PASSRANKING
-    ''' set to TRUE.
+    ''' Setting 2PASSRANKING also sets the two-pass flag, which is True only for the value TRUE.
     ''' </summary>
     Public Sub SetParameterValue(ByVal name As String, ByVal val As String)
         mRankingCalcObject.SetParameterValue(name, val)
@@ -755,9 +754,11 @@ Public Class pcRanking
     End Sub
 
     Private Sub CheckFor2PassRanking(ByVal name As String, ByVal val As String)
-        ' Each call overwrites the flag. After a loop over parameters it is True only if the last
-        ' one checked is 2PASSRANKING with value TRUE, both compared case-insensitively.
-        mTwoPassRanking = (String.Compare(name, TWOPASSRANKINGPARM, True) = 0) AndAlso (String.Compare(val, "TRUE", True) = 0)
+        ' Only the 2PASSRANKING parameter changes the flag; it is True when its value is TRUE,
+        ' both compared case-insensitively.
+        If String.Compare(name, TWOPASSRANKINGPARM, True) = 0 Then
+            mTwoPassRanking = (String.Compare(val, "TRUE", True) = 0)
+        End If
     End Sub
     ''' <summary>
     ''' Returns Nothing, not an empty list, when the calculation has no parameters.
