@@ -688,9 +688,9 @@ Public Class pcResults
             Select Case mySystemGroup.Settings.Commission.CommissionMethod
                 ' Commission rows are added only when the relevant amount or percent is above
                 ' zero, so a zero commission adds no row. Value2 has three colon-separated parts:
-                ' the amount, a method code, and a third part. The method codes are 1 for
-                ' PerFuture, 0 for PerContract, 2 for Percent, 3 for PerFutureAndPercent and 4 for
-                ' MaxPerFutureAndPercent.
+                ' the amount (the percent for Percent), a method code, and a third part. The method
+                ' codes are 1 for PerFuture, 0 for PerContract, 2 for Percent, 3 for
+                ' PerFutureAndPercent and 4 for MaxPerFutureAndPercent.
                 Case pmData.enumCommissionMethod.PerFuture
                     If mySystemGroup.Settings.Commission.Amount > 0 Then
                         str = String.Format("{0} {1}", theReportFormatter.FormatCurrency(mySystemGroup.Settings.Commission.Amount), pmResources.Properties.Resources.STR_PER_TRADE)
@@ -708,7 +708,7 @@ Public Class pcResults
                 Case pmData.enumCommissionMethod.Percent
                     If mySystemGroup.Settings.Commission.Percent > 0 Then
                         str = String.Format("{0}{1}", theReportFormatter.FormatPercentage(mySystemGroup.Settings.Commission.Percent), pmResources.Properties.Resources.STR_PCT_TRADE_AMOUNT)
-                        secColVal = String.Format("{0}:{1}:{2}", theReportFormatter.FormatInvariant(mySystemGroup.Settings.Commission.Amount), theReportFormatter.FormatInvariant(2), theReportFormatter.FormatInvariant(mySystemGroup.Settings.AssetClass))
+                        secColVal = String.Format("{0}:{1}:{2}", theReportFormatter.FormatInvariant(mySystemGroup.Settings.Commission.Percent), theReportFormatter.FormatInvariant(2), theReportFormatter.FormatInvariant(mySystemGroup.Settings.AssetClass))
                         dtSettings.Rows.Add(New Object() {4019, spacer & pmResources.Properties.Resources.STR_COMMISSIONS, (str), secColVal})
                     End If
 
@@ -753,7 +753,7 @@ Public Class pcResults
             Else
                 str = String.Format(pmResources.Properties.Resources.STR_TRADE_SIZE_DOLLARS_PER_TRADE_FORMAT, mySystemGroup.Settings.TradeSize.Quantity, mySystemGroup.Settings.TradeSize.MinQuantity, mySystemGroup.Settings.TradeSize.RoundDownTo)
                 secColVal = String.Format("{0}:{1}:{2}", theReportFormatter.FormatInvariant(mySystemGroup.Settings.TradeSize.Quantity), theReportFormatter.FormatInvariant(mySystemGroup.Settings.TradeSize.MinQuantity), theReportFormatter.FormatInvariant(mySystemGroup.Settings.TradeSize.RoundDownTo))
-                dtSettings.Rows.Add(New Object() {4024, spacer & pmResources.Properties.Resources.STR_TRADE_SIZE, (str), ("0")})
+                dtSettings.Rows.Add(New Object() {4024, spacer & pmResources.Properties.Resources.STR_TRADE_SIZE, (str), secColVal})
                 '"Amount: $10,000 Min: $1,000 Round Down By: 100"
             End If
 
