@@ -136,10 +136,10 @@ Public Class pcStrategy
         ' unset.
         If sType.ToUpper = enumStrategyType.DLL_INTERFACE.ToString.ToUpper Then
             mDLLPath = stratDllPath
-            ' Substring(2) drops the first two characters, so a path such as ".\x.dll" becomes
-            ' "x.dll" under the Base directory. The portfolio constructor resolves the same kind
-            ' of path against ComponentDir instead.
-            If mDLLPath.StartsWith(".") Then mDLLPath = System.IO.Path.Combine(dspDirectoryMapper.Instance.Base, mDLLPath.Substring(2))
+            ' A path starting with "." is resolved against the Base directory, so ".\x.dll" becomes
+            ' "x.dll" under Base and "..\x.dll" its parent. The portfolio constructor resolves the
+            ' same kind of path against ComponentDir instead.
+            If mDLLPath.StartsWith(".") Then mDLLPath = System.IO.Path.GetFullPath(System.IO.Path.Combine(dspDirectoryMapper.Instance.Base, mDLLPath.Replace("\"c, System.IO.Path.DirectorySeparatorChar)))
             mDLLClass = stratClass
             Dim assm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(mDLLPath)
             DLLObject = CType(assm.CreateInstance(mDLLClass), IpmTrading)        ' create new type (IpmDLLClass)
@@ -206,7 +206,7 @@ Public Class pcStrategy
 
         If sType.ToUpper = enumStrategyType.DLL_INTERFACE.ToString.ToUpper Then
             mDLLPath = dllName
-            If mDLLPath.StartsWith(".") Then mDLLPath = System.IO.Path.Combine(dspDirectoryMapper.Instance.ComponentDir, mDLLPath.Substring(2))
+            If mDLLPath.StartsWith(".") Then mDLLPath = System.IO.Path.GetFullPath(System.IO.Path.Combine(dspDirectoryMapper.Instance.ComponentDir, mDLLPath.Replace("\"c, System.IO.Path.DirectorySeparatorChar)))
             mDLLClass = dllClass
             Dim assm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(mDLLPath)
             DLLObject = CType(assm.CreateInstance(mDLLClass), IpmTrading)        ' create new type (IpmDLLClass)
