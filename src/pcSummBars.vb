@@ -10,6 +10,7 @@ Public Class pcSummBars
     ''' </summary>
     Private mSummaryInterval As String
     Private currentInstrument As Integer = 0
+    Private lastSummarizedDate As IDictionary(Of Integer, DateTime) = New Dictionary(Of Integer, DateTime)
     Private mGrp As pcGroup = Nothing
 
     '*******************************************************************************
@@ -202,6 +203,12 @@ Public Class pcSummBars
             Exit Sub
         End If
 
+        ' Each current bar is folded in once, however many lookups read it.
+        If lastSummarizedDate.ContainsKey(currentInstrument) AndAlso lastSummarizedDate(currentInstrument) = cd Then
+            Exit Sub
+        End If
+        lastSummarizedDate(currentInstrument) = cd
+
         Dim newSummaryBar As Boolean = False
 
         ' newSummaryBar is True when cd still falls in the period of SBars(0), so that bar is
@@ -369,8 +376,8 @@ Public Class pcSummBars
         Else
             historicalBars = SBars.Length - 1
         End If
-        ' Every lookup, including each field accessor, folds the current price bar into the
-        ' summary before the value is read.
+        ' Every lookup, including each field accessor, calls SummarizeCurrentPriceBar, which folds
+        ' each current price bar into the summary once, before the value is read.
         SummarizeCurrentPriceBar(prc)
 
     End Sub
@@ -408,19 +415,21 @@ Public Class pcSummBars
         Dim cnt As Integer = SBars.Length
         ReDim Preserve SBars(cnt + iBarsToLoad - 1)
 
-        ' Existing bars move up by iBarsToLoad, top down so none is overwritten before it is
-        ' copied. With cnt 1 and iBarsToLoad 2 the array holds three bars, the old bar 0 moves to
-        ' 2 and loaded bars fill 1 and 0.
-        For i As Integer = cnt - 1 To 0 Step -1
-            CopyPriceBar(SBars(i), SBars(iBarsToLoad + i))
-        Next
+        ' Existing bars keep their indices and loaded bars follow them, newest first. A lone bar
+        ' still at the default date has not been begun, so it moves to the top, where
+        ' InitCurrentBar drops it, and loaded bars fill from index 0.
+        Dim first As Integer = cnt
+        If cnt = 1 AndAlso SBars(0).PriceDate = Nothing Then
+            CopyPriceBar(SBars(0), SBars(iBarsToLoad))
+            first = 0
+        End If
 
         ' Bar i - 1 summarizes the prices between pDates(i - 1) and pDates(i), so pDates needs
         ' iBarsToLoad + 1 entries.
         For i As Integer = iBarsToLoad To 1 Step -1
             Dim avgRecords As pmStruct.pmData.PriceBarRecord() = pub.GetPricesForDateRange(pDates(i - 1), pDates(i))
             Dim avg As pmStruct.pmData.PriceBarRecord = SummarizeBars(avgRecords, pDates(i - 1))
-            CopyPriceBar(avg, SBars(i - 1))
+            CopyPriceBar(avg, SBars(first + iBarsToLoad - i))
         Next
 
     End Sub
