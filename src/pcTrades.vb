@@ -163,6 +163,7 @@ Public Class pcTrades
         mTotalEfficiency = 0.0
         mTotalEntryEfficiency = 0.0
         mTotalExitEfficiency = 0.0
+        mInstrumentHash.Clear()
     End Sub
 
     Public ReadOnly Property AverageTrade() As Double
