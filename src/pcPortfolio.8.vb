@@ -611,12 +611,12 @@ Public Class pcPortfolioStop
 
     Private Function FixDLLName(ByRef sDLLName As String) As String
         Dim return_FixDLLName As String = sDLLName
-        ' A name starting with "." is taken as relative to the component directory. The first two
-        ' characters are dropped, so ".\Stop.dll" becomes the component directory combined with
-        ' "Stop.dll". Calling this again on a fixed name leaves it unchanged, which lets the
-        ' second constructor and InitializeDLL both apply it. A Nothing name throws here.
+        ' A name starting with "." is taken as relative to the component directory, so ".\Stop.dll"
+        ' becomes "Stop.dll" there and "..\Stop.dll" its parent. Calling this again on a fixed name
+        ' leaves it unchanged, which lets the second constructor and InitializeDLL both apply it.
+        ' A Nothing name throws here.
         If sDLLName.StartsWith(".") AndAlso Not sDLLName.StartsWith(dspDirectoryMapper.Instance.ComponentDir) Then
-            return_FixDLLName = Path.Combine(dspDirectoryMapper.Instance.ComponentDir, sDLLName.Substring(2))
+            return_FixDLLName = Path.GetFullPath(Path.Combine(dspDirectoryMapper.Instance.ComponentDir, sDLLName.Replace("\"c, Path.DirectorySeparatorChar)))
         End If
         Return return_FixDLLName
     End Function
