@@ -619,12 +619,12 @@ Partial Public Class pcCalculations
         f0 = 0.0
         field = 1
         For i = 0 To j
-            ' There is no Abs here, unlike 2065 and 2068, so the result's sign depends on the
-            ' signs of NetProfit and MaxLoss. A zero MaxLoss shows 0.
+            ' Abs keeps the ratio positive, as in 2065 and 2068, whatever sign MaxLoss carries.
+            ' A zero MaxLoss shows 0.
             If rawTradeResults(i).MaxLoss = 0.0 Then
                 f0 = 0.0
             Else
-                f0 = rawTradeResults(i).NetProfit / rawTradeResults(i).MaxLoss
+                f0 = System.Math.Abs(rawTradeResults(i).NetProfit / rawTradeResults(i).MaxLoss)
             End If
             data(field) = mFormatter.FormatInvariant(System.Math.Round(f0, 2), "")
             field = field + 1
