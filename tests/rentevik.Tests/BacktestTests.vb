@@ -30,4 +30,29 @@ Public Class BacktestTests
   Assert.Equal("Strategy group Group has no symbols.", loError.Message)
  End Sub
 
+ ' Price 1 is security 10001 and price 10001 security 100010001: the cached price file of the longer ID
+ ' is not taken for the shorter one, whose equity, valued at its own closes, falls at most 250 as when it runs alone.
+ <Fact>
+ Public Sub CachedPricesOfAnotherSecurityAreNotReused()
+  TestData.NewDatabase()
+  TestData.AddStock(10001, "TWO", #1/1/2024#, mCloses.Select(Function(c) c * 2).ToArray())
+  TestData.AddStock(1, "TST", #1/1/2024#, mCloses)
+  TestData.AddPortfolio(2, {10001}, 3)
+  TestData.AddPortfolio(1, {1}, 3)
+  TestData.RunBacktest(2, #1/1/2024#, #1/22/2024#)
+  Dim lnResult As Integer = Assert.Single(TestData.RunBacktest(1, #1/1/2024#, #1/22/2024#).ResultIDs)
+  Assert.Equal(-250.0, CDbl(TestData.Stored(lnResult, "max_equity_drawdown")), 6)
+ End Sub
+
+ ' Flat closes give no trades and a flat equity curve, whose t-score cannot be computed: it is not significant.
+ <Fact>
+ Public Sub RunWithoutTradesIsNotSignificant()
+  TestData.NewDatabase()
+  TestData.AddStock(1, "TST", #1/1/2024#, Enumerable.Repeat(10.0, 16).ToArray())
+  TestData.AddPortfolio(1, {1}, 3)
+  Dim lnResult As Integer = Assert.Single(TestData.RunBacktest(1, #1/1/2024#, #1/22/2024#).ResultIDs)
+  Dim lsTable As String = CStr(dspDatabase.Scalar("SELECT content FROM analysis_tables WHERE analysis_id = @p0 AND table_name = 'TradeResults'", lnResult))
+  Assert.Contains("<Significance>false</Significance>", lsTable)
+ End Sub
+
 End Class

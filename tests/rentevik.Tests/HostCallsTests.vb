@@ -113,6 +113,10 @@ Public Class HostCallsTests
   Assert.Equal(10L, laParms(0).Value)
   ' Text for a numeric parameter becomes an expression.
   Assert.Equal(enumParamType.EXPRESSION, laParms(1).Type)
+  ' Constraint XML without a Constraint element gives no constraint, and returns.
+  Dim loConstraint = Threading.Tasks.Task.Run(Function() New ConstraintMaker().GetConstraint("<Constraints/>"))
+  Assert.True(loConstraint.Wait(5000))
+  Assert.Null(loConstraint.Result)
  End Sub
 
  <Fact>
@@ -145,6 +149,11 @@ Public Class HostCallsTests
 
   loPositions.Rows(0)("IsOpen") = 0
   Assert.Equal(0.0, loCalc.ConvertTradeResults(loTrades, loPositions)(0).OpenPositionProfit)
+  ' A row whose Type is an exit closes a trade.
+  loTrades.Rows(1)("Type") = "Long Exit" : loTrades.Rows(1)("Profit") = 150.0
+  Dim loTotal As TradeResultRecord = loCalc.ConvertTradeResults(loTrades, loPositions)(0)
+  Assert.Equal(1, loTotal.NumTrades)
+  Assert.Equal(150.0, loTotal.NetProfit)
  End Sub
 
 End Class

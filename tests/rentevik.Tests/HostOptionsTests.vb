@@ -6,7 +6,7 @@ Imports rentevik.DataStructures
 Imports rentevik.Interfaces
 
 ''' <summary>What a host asks of pcBacktestEnv besides the run: Cancel, the final position list,
-''' automated-test results and charting files.</summary>
+''' automated-test results, charting files and a history range by count.</summary>
 Public Class HostOptionsTests
 
  ' The closes of BacktestTests: two trades on TST (+100, -150), flat at the end.
@@ -86,6 +86,16 @@ Public Class HostOptionsTests
   Assert.Throws(Of OperationCanceledException)(Sub() loEnv.Run(loMain, loSecondary, Nothing))
   Assert.Equal(0, loMain.Bars)
   Assert.Equal(0L, ExecutionCount())
+ End Sub
+
+ ' One business day back from Monday 2024-06-03 is Friday 5/31.
+ <Fact>
+ Public Sub HistoryRangeByDaysCountsBusinessDaysBack()
+  TestData.NewDatabase()
+  TestData.AddPortfolio(1, {}, 3)
+  Dim loEnv As pcBacktestEnv = TestData.NewEnv(1, #1/1/2024#, #1/22/2024#)
+  loEnv.SetupHistoryRange(#6/3/2024#, 0, 1)
+  Assert.Equal(#5/31/2024#, loEnv.BacktestingRange.StartDate)
  End Sub
 
  <Fact>
