@@ -953,7 +953,7 @@ Public Class pcGroup
             ' blocked entry never reaches the money manager.
             If mPortfolio.PortfolioStopTradingBlocked Then
                 'Generates Entry order cancellation to be removed from reports
-                mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, 4, dPrice.Instrument.Symbol & " Entry Order Cancelled")
+                mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, pmStruct.pmData.enumTraceLogType.meLogPS, dPrice.Instrument.Symbol & " Entry Order Cancelled")
                 'Record all order details and new order transaction log entry?
                 If dspLogCfg.DebugLogsEnabled Then
                     theFields = New List(Of String)
@@ -1022,7 +1022,7 @@ Public Class pcGroup
                 ' request replaces RequestedQty.
                 If MMContracts <= 0 Then
                     'Generates Entry order cancellation to be removed from reports
-                    mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, 1, dPrice.Instrument.Symbol & " = " & mmr.MMInfo)
+                    mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, pmStruct.pmData.enumTraceLogType.meLogMM, dPrice.Instrument.Symbol & " = " & mmr.MMInfo)
                     'Record all order details and new order transaction log entry?
                     If dspLogCfg.DebugLogsEnabled Then
                         theFields = New List(Of String)
@@ -1133,7 +1133,7 @@ Public Class pcGroup
 
                 If mPortfolio.PortfolioStopTradingBlocked Then
                     'Generates Entry order cancellation to be removed from reports
-                    mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, 4, dPrice.Instrument.Symbol & " Reversal Order Cancelled")
+                    mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, pmStruct.pmData.enumTraceLogType.meLogPS, dPrice.Instrument.Symbol & " Reversal Order Cancelled")
                     'Record all order details and new order transaction log entry?
                     If dspLogCfg.DebugLogsEnabled Then
                         theFields = New List(Of String)
@@ -1201,7 +1201,7 @@ Public Class pcGroup
                     Dim MMContracts As Integer = CInt(mmr.MMContracts)
                     If MMContracts = 0 Then
                         'Generates Entry order cancellation to be removed from reports
-                        mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, 1, dPrice.Instrument.Symbol & " Reversal Cancelled = " & mmr.MMInfo)
+                        mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, pmStruct.pmData.enumTraceLogType.meLogMM, dPrice.Instrument.Symbol & " Reversal Cancelled = " & mmr.MMInfo)
                         'Record all order details and new order transaction log entry?
                         If dspLogCfg.DebugLogsEnabled Then
                             theFields = New List(Of String)
@@ -1937,11 +1937,11 @@ Public Class pcGroup
 
 
     Public Sub LogSymbolRanking(ByVal sSymbList As String, ByVal bDate As Date)
-        mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, bDate, 3, sSymbList)
+        mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, bDate, pmStruct.pmData.enumTraceLogType.meLogRank, sSymbList)
     End Sub
 
     Public Sub LogSymbolRanking(ByVal sSymbList As String)
-        mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, 3, sSymbList)
+        mPortfolio.AddTraceLog(mPortfolio.CurrentBar, 0, pmStruct.pmData.enumTraceLogType.meLogRank, sSymbList)
     End Sub
 
     Public Sub ClearPrices()

@@ -738,7 +738,7 @@ Partial Public Class pcPortfolio
                     tickerList.Append(Positions.Items(i).Symbol).Append(" ")
                 End If
             Next
-            AddTraceLog(CurrentBar(), 0, 4, "Exit positions " & tickerList.ToString)
+            AddTraceLog(CurrentBar(), 0, pmStruct.pmData.enumTraceLogType.meLogPS, "Exit positions " & tickerList.ToString)
         End If
 
         Return retBTCollection

@@ -241,8 +241,7 @@ Namespace pmStruct.pmData
  End Enum
 
  Public Enum enumTraceLogType
-  ' pcGroup writes the literal numbers: 1 money management, 3 ranking, 4 portfolio stops; pcResults stores
-  ' the four logs under the names Annotation, Debug, Info and Error.
+  ' pcResults stores the four logs under the names Annotation, Debug, Info and Error.
   meLogMM = 1
   meLogPE = 2
   meLogRank = 3
