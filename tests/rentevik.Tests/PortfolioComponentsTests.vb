@@ -1,6 +1,6 @@
 Imports pmDataSetProviders
 
-''' <summary>Issue 12: money management, ranking, portfolio stops, constraints and currencies reach a run's stored result.</summary>
+''' <summary>Money management, ranking, portfolio stops, constraints and currencies reach a run's stored result.</summary>
 Public Class PortfolioComponentsTests
 
  ' The bars of BacktestTests: with Length 3 a long trade +100 (100 shares) and one -150 on each stock.
