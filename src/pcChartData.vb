@@ -337,8 +337,7 @@ Public Class pcChartData
 
                 Catch ex As Exception
 
-                    Dim errMsg As String = ex.Message
-                    pmError.PexErrorLog.Write(errMsg)
+                    pmError.PexErrorLog.Write(ex.Message)
 
                 End Try
 
@@ -469,15 +468,15 @@ Public Class pcChartData
                 Dim pp As pcPrice
                 pp = g.RefInstPrices(k, instrID)
 
-                Dim needtoAdd As Boolean = False
+                Dim alreadyAdded As Boolean = False
                 For j As Integer = 0 To ci.PriceFilesCount - 1
                     If ci.ChartPrice(j).mPriceID = pp.PriceID Then
-                        needtoAdd = True ' if not symbol and price then add
+                        alreadyAdded = True
                         Exit For
                     End If
                 Next
 
-                If Not needtoAdd Then
+                If Not alreadyAdded Then
                     prcRecord = New chartingInstrument.chartingPriceRecord()
                     ' Reference series keep their data index from the group. Price id and file
                     ' come from the group's own price for the reference instrument, and the

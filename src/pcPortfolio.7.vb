@@ -138,7 +138,7 @@ Partial Public Class pcPortfolio
         For Each parm As pmData.PortfolioOptimizationParameter In parmSet
             If parm.PortParameterType = pmData.enumPortfolioParameterType.PortfolioStop Then
                 For Each stop1 As pcPortfolioStop In mPortStops
-                    If CInt(stop1.ComponentID) = parm.SystemGroupStrategyIDX Then
+                    If stop1.ComponentID = parm.SystemGroupStrategyIDX Then
                         parmOutput &= delimeter & parm.PName & "=" & Convert.ToString(parm.CurrentValue)
                         delimeter = ","
                         Exit For
