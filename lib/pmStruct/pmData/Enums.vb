@@ -44,7 +44,7 @@ Namespace pmStruct.pmData
   WalkForward = 3
  End Enum
 
- ' The number of a BarBackReportAction (pcPortfolio.8) read back as an ActionType by pcResults.ActionDescription;
+ ' The number of a BarBackReportAction (pcPortfolio.ResultsAndStops.vb) read back as an ActionType by pcResults.ActionDescription;
  ' each value is the action whose description text matches that order (e.g. LIMIT_EXIT_LONG = 6 reads "sell at price or higher").
  Public Enum ActionType
   ExitLong = 0
