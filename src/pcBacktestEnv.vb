@@ -449,6 +449,7 @@ Public Class pcBacktestEnv
   ' deleted here; the EndReporting calls do not run on this path.
   If mCancelPending Then
    mExecutionDSP.DeleteDetailItem(False, -1)
+   mCancelPending = False
    Throw New OperationCanceledException
   End If
 
@@ -492,6 +493,7 @@ Public Class pcBacktestEnv
 
   If mCancelPending Then
    mExecutionDSP.DeleteDetailItem(False, -1)
+   mCancelPending = False
    Throw New OperationCanceledException
   End If
 
@@ -587,6 +589,7 @@ Public Class pcBacktestEnv
     theProgressReporterWalkForward.EndReporting()
    End If
    mPortfolioExec = Nothing
+   mCancelPending = False
    GC.Collect()
    GC.WaitForPendingFinalizers()
   End Try

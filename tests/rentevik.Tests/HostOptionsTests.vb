@@ -58,6 +58,9 @@ Public Class HostOptionsTests
   Assert.Equal(0, loReporter.BarsAfterCancel)
   Assert.Equal(0L, ExecutionCount())
   Assert.Equal(0L, dspDatabase.Scalar("SELECT COUNT(*) FROM analyses"))
+  ' The cancel was for that run: the next one on the same environment runs through.
+  loEnv.Run(Nothing, Nothing, Nothing)
+  Assert.Equal(1L, ExecutionCount())
  End Sub
 
  <Fact>
@@ -71,6 +74,8 @@ Public Class HostOptionsTests
   Assert.Throws(Of OperationCanceledException)(Sub() loEnv.Run(loReporter, Nothing, Nothing))
   Assert.Equal(0, loReporter.Bars)
   Assert.Equal(0L, ExecutionCount())
+  loEnv.Run(Nothing, Nothing, Nothing)
+  Assert.Equal(1L, ExecutionCount())
  End Sub
 
  <Fact>
