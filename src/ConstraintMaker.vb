@@ -221,8 +221,8 @@ Public Class ConstraintMaker
     End Function
 
     ''' <summary>
-    ''' Constraint must be the first node after the initial Read. If anything comes before it,
-    ''' such as an XML declaration or whitespace, nothing is read and no parameters are added.
+    ''' Like TypeFromXML, reading starts at the first Constraint element, past any XML
+    ''' declaration or whitespace before it.
     ''' </summary>
     Public Sub BuildFromXML(ByVal xmlstr As String, ByVal constraint As pcConstraint)
 
@@ -237,6 +237,9 @@ Public Class ConstraintMaker
         If XML.NodeType = XmlNodeType.None Then
             XML.Read()
         End If
+        While Not (XML.NodeType = XmlNodeType.Element And XML.Name = "Constraint")
+            If Not XML.Read() Then Exit While
+        End While
 
         'Load Entry Info
         If XML.NodeType = XmlNodeType.Element And XML.Name = "Constraint" Then

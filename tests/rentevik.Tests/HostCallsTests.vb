@@ -117,6 +117,10 @@ Public Class HostCallsTests
   Dim loConstraint = Threading.Tasks.Task.Run(Function() New ConstraintMaker().GetConstraint("<Constraints/>"))
   Assert.True(loConstraint.Wait(5000))
   Assert.Null(loConstraint.Result)
+  ' Saved constraint XML may begin with a declaration; its parameters still load.
+  Dim loMax = New ConstraintMaker().GetConstraint("<?xml version=""1.0""?>" & vbLf & "<Constraint Type=""Maximum Number of Open Positions""><Parameters>" &
+   "<Parameter Name=""" & pmResources.Properties.Resources.STR_PORTFOLIO_CONSTRAINT_LIMIT & """ Type=""LongParam"" Value=""3""/></Parameters></Constraint>")
+  Assert.Equal(3.0, Convert.ToDouble(loMax.Parameters(0).Value))
  End Sub
 
  <Fact>
