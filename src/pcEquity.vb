@@ -84,6 +84,7 @@ Public Class pcEquity
 
         For g As Integer = 0 To mGroupEquityChangeBars.Length - 1
             mGroupEquityChangeBars(g).ResetBars()
+            mGroupEquityBars(mPortfolio.StrategyGroups(g).GroupID).Clear()
             For Each kvp As KeyValuePair(Of Integer, InstrumentDrawdown) In mGroupInstrumentDrawdown(g)
                 kvp.Value.Reset()
             Next
